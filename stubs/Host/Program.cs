@@ -23,12 +23,31 @@ namespace AcadHost
       var instances = new Dictionary<Type, object>();
       foreach (string path in args)
       {
-        Type[] types = Assembly.LoadFrom(path).GetTypes();
-        foreach (Type type in types.Where(t => typeof(IExtensionApplication).IsAssignableFrom(t) && !t.IsAbstract))
-          ((IExtensionApplication)Activator.CreateInstance(type)).Initialize();
-        foreach (MethodInfo method in types.SelectMany(t => t.GetMethods()))
-        foreach (CommandMethodAttribute command in method.GetCustomAttributes<CommandMethodAttribute>())
-          commands[command.GlobalName] = method;
+        Type[] types;
+        try
+        {
+          types = Assembly.LoadFrom(path).GetTypes();
+        }
+        catch (ReflectionTypeLoadException e)
+        {
+          types = e.Types.Where(t => t != null).ToArray();
+        }
+        foreach (Type type in types)
+        {
+          try
+          {
+            if (typeof(IExtensionApplication).IsAssignableFrom(type) && !type.IsAbstract)
+              ((IExtensionApplication)Activator.CreateInstance(type)).Initialize();
+            foreach (MethodInfo method in type.GetMethods())
+            foreach (CommandMethodAttribute command in method.GetCustomAttributes<CommandMethodAttribute>())
+              commands[command.GlobalName] = method;
+          }
+          catch (TypeLoadException e)
+          {
+            // A type that needs what this machine lacks (WPF under Mono) can't be loaded; the others still run.
+            Console.WriteLine("Not loaded: " + e.Message);
+          }
+        }
       }
 
       string line;
