@@ -1,0 +1,54 @@
+Imports Autodesk.AutoCAD.ApplicationServices
+Imports Autodesk.AutoCAD.DatabaseServices
+Imports Autodesk.AutoCAD.Geometry
+Imports elnebex.business
+Imports elnebex.klase
+Imports Xunit
+
+Public Class SelectionTests
+    ''' <summary>
+    ''' The pick-first selection fills the list as the palette shows it: objects with a length or
+    ''' an area are read, others skipped; a new selection keeps only what is pinned.
+    ''' </summary>
+    <Fact>
+    Public Sub SelectionFillsTheListWithLengthsAndAreas()
+        Dim doc As Document = Core.Application.DocumentManager.Add("selection.dwg")
+        Dim pline As New Polyline With {.Closed = True}
+        pline.AddVertexAt(0, New Point2d(0, 0), 0, 0, 0)
+        pline.AddVertexAt(1, New Point2d(4, 0), 0, 0, 0)
+        pline.AddVertexAt(2, New Point2d(4, 3), 1, 0, 0) ' a half circle out to (2,5)
+        pline.AddVertexAt(3, New Point2d(0, 3), 0, 0, 0)
+        Dim ids As New List(Of ObjectId)
+        Using tr As Transaction = doc.Database.TransactionManager.StartTransaction()
+            Dim space As BlockTableRecord = tr.GetObject(doc.Database.CurrentSpaceId, OpenMode.ForWrite)
+            For Each ent As Entity In {New Line(New Point3d(0, 0, 0), New Point3d(3, 4, 0)),
+                                       New Circle(New Point3d(10, 0, 0), Vector3d.ZAxis, 2), pline, New DBText()}
+                ids.Add(space.AppendEntity(ent))
+                tr.AddNewlyCreatedDBObject(ent, True)
+            Next
+            tr.Commit()
+        End Using
+        sve.ap = New aplikacija_dll.aplikacija With {.isAnyDocumentSelected = True}
+
+        doc.Editor.SetImpliedSelection(ids.ToArray())
+        acbusiness.selectionChanged()
+
+        Dim list = apprun.mydata1.activeData.lengthAreaList
+        Assert.Equal(ids.Take(3), list.Select(Function(o) o.oid))
+        Dim expected = {(5.0, 0.0), (4 * Math.PI, 4 * Math.PI), (10 + 2 * Math.PI, 12 + 2 * Math.PI)}
+        For i = 0 To 2
+            Assert.Equal(expected(i).Item1, list(i).lengthNUM, 9)
+            Assert.Equal(expected(i).Item2, list(i).areaNUM, 9)
+            Assert.False(list(i).hasReadError)
+        Next
+        Assert.Equal(3, apprun.mydata1.activeData.helper.countofObjs)
+
+        list(0).pinned = True
+        doc.Editor.SetImpliedSelection({ids(1)})
+        acbusiness.selectionChanged()
+        Assert.Equal({ids(0), ids(1)}, list.Select(Function(o) o.oid))
+
+        list.Clear()
+        doc.CloseAndDiscard()
+    End Sub
+End Class
