@@ -42,10 +42,10 @@ namespace AcadHost
             foreach (CommandMethodAttribute command in method.GetCustomAttributes<CommandMethodAttribute>())
               commands[command.GlobalName] = method;
           }
-          catch (TypeLoadException e)
+          catch (TypeLoadException)
           {
-            // A type that needs what this machine lacks (WPF under Mono) can't be loaded; the others still run.
-            Console.WriteLine("Not loaded: " + e.Message);
+            // A type built on what can't run here (WPF's controls under Mono) can't be loaded; the others still run.
+            Console.WriteLine("Not loaded here: " + type.FullName);
           }
         }
       }
@@ -71,7 +71,8 @@ namespace AcadHost
         catch (TargetInvocationException e)
         {
           Console.WriteLine();
-          Console.WriteLine("Command failed: " + e.InnerException);
+          Console.WriteLine("Command failed: " + e.InnerException.GetType().Name + " " + e.InnerException.Message.Split('\n')[0]);
+          Console.WriteLine(e.InnerException.StackTrace);
         }
         Console.WriteLine();
         Core.Application.RaiseIdle();
