@@ -12,26 +12,16 @@ Public Class SelectionTests
     ''' </summary>
     <Fact>
     Public Sub SelectionFillsTheListWithLengthsAndAreas()
-        Dim doc As Document = Core.Application.DocumentManager.Add("selection.dwg")
+        Dim doc As Document = openDrawing("selection.dwg")
         Dim pline As New Polyline With {.Closed = True}
         pline.AddVertexAt(0, New Point2d(0, 0), 0, 0, 0)
         pline.AddVertexAt(1, New Point2d(4, 0), 0, 0, 0)
         pline.AddVertexAt(2, New Point2d(4, 3), 1, 0, 0) ' a half circle out to (2,5)
         pline.AddVertexAt(3, New Point2d(0, 3), 0, 0, 0)
-        Dim ids As New List(Of ObjectId)
-        Using tr As Transaction = doc.Database.TransactionManager.StartTransaction()
-            Dim space As BlockTableRecord = tr.GetObject(doc.Database.CurrentSpaceId, OpenMode.ForWrite)
-            For Each ent As Entity In {New Line(New Point3d(0, 0, 0), New Point3d(3, 4, 0)),
-                                       New Circle(New Point3d(10, 0, 0), Vector3d.ZAxis, 2), pline, New DBText()}
-                ids.Add(space.AppendEntity(ent))
-                tr.AddNewlyCreatedDBObject(ent, True)
-            Next
-            tr.Commit()
-        End Using
-        sve.ap = New aplikacija_dll.aplikacija With {.isAnyDocumentSelected = True}
+        Dim ids = addEntities(doc, New Line(New Point3d(0, 0, 0), New Point3d(3, 4, 0)),
+                              New Circle(New Point3d(10, 0, 0), Vector3d.ZAxis, 2), pline, New DBText())
 
-        doc.Editor.SetImpliedSelection(ids.ToArray())
-        acbusiness.selectionChanged()
+        selectObjects(doc, ids)
 
         Dim list = apprun.mydata1.activeData.lengthAreaList
         Assert.Equal(ids.Take(3), list.Select(Function(o) o.oid))
@@ -44,11 +34,7 @@ Public Class SelectionTests
         Assert.Equal(3, apprun.mydata1.activeData.helper.countofObjs)
 
         list(0).pinned = True
-        doc.Editor.SetImpliedSelection({ids(1)})
-        acbusiness.selectionChanged()
+        selectObjects(doc, ids(1))
         Assert.Equal({ids(0), ids(1)}, list.Select(Function(o) o.oid))
-
-        list.Clear()
-        doc.CloseAndDiscard()
     End Sub
 End Class
