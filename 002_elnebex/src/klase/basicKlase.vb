@@ -306,7 +306,7 @@ Namespace klase
             Else
                 Dim task As ObjectModel.ReadOnlyCollection(Of String) = workingFormula.tokenizedFormula
                 Dim txtReplaceLength As String = "(%<\AcObjProp Object(%<\_ObjId " & Me.oidString & ">%)." & getComLengthName() & " \f ""%lu2"">%*" & bus.globalScale.ToString(Globalization.CultureInfo.InvariantCulture) & ")"
-                Dim txtReplaceArea As String = "(%<\AcObjProp Object(%<\_ObjId " & Me.oidString & ">%).Area \f ""%lu2"">%*" & bus.globalScale.ToString(Globalization.CultureInfo.InvariantCulture) & ")"
+                Dim txtReplaceArea As String = "(%<\AcObjProp Object(%<\_ObjId " & Me.oidString & ">%).Area \f ""%lu2"">%*" & bus.globalAreaScale.ToString(Globalization.CultureInfo.InvariantCulture) & ")"
                 Dim txtData As String = ""
 
                 Dim temp As String
