@@ -75,15 +75,13 @@ Public Class acbusiness
         End Try
     End Sub
 
+    ''' <summary>
+    ''' Called as each command ends, is cancelled or fails: the live readout ends, and objects a drag
+    ''' showed are read again as the command left them (unchanged after a cancelled drag).
+    ''' </summary>
     Public Shared Sub isDirectlyModifyingUnknown(value As Boolean)
         data.live.isActive = value
-    End Sub
-
-    ''' <summary>
-    ''' Objects dragged during the command are read again as the command left them.
-    ''' </summary>
-    Public Shared Sub CommandEnded(globalCommandName As String)
-        If draggedOids.Count = 0 Then Exit Sub
+        If value OrElse draggedOids.Count = 0 Then Exit Sub
         Dim db As Database = HostApplicationServices.WorkingDatabase
         Using trans As OpenCloseTransaction = db.TransactionManager.StartOpenCloseTransaction()
             For Each oid As ObjectId In draggedOids
@@ -95,6 +93,13 @@ Public Class acbusiness
     End Sub
 
     ''' <summary>
+    ''' Nothing is left to do here: changed objects were read as they closed, dragged ones as the
+    ''' command stopped tracking.
+    ''' </summary>
+    Public Shared Sub CommandEnded(globalCommandName As String)
+    End Sub
+
+    ''' <summary>
     ''' First activation of a drawing: its block names are read into its own data, which becomes the
     ''' active data right after.
     ''' </summary>
@@ -103,10 +108,10 @@ Public Class acbusiness
     End Sub
 
     ''' <summary>
-    ''' The active drawing closes: its list is emptied, so nothing waits to read its objects.
+    ''' A drawing closes: no drag is followed any more. Its data is dropped with it; the active data
+    ''' may be another drawing's (one closed in the background), so its list is left as it is.
     ''' </summary>
     Public Shared Sub docCloseClean()
-        data.lengthAreaList.Clear()
         draggedOids.Clear()
     End Sub
 

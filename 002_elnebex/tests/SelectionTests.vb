@@ -8,7 +8,7 @@ Imports Xunit
 Public Class SelectionTests
     ''' <summary>
     ''' The pick-first selection fills the list as the palette shows it: objects with a length or
-    ''' an area are read, others skipped; a new selection keeps only what is pinned.
+    ''' an area are read, others skipped, and totalled; a new selection keeps only what is pinned.
     ''' </summary>
     <Fact>
     Public Sub SelectionFillsTheListWithLengthsAndAreas()
@@ -32,6 +32,8 @@ Public Class SelectionTests
             Assert.False(list(i).hasReadError)
         Next
         Assert.Equal(3, apprun.mydata1.activeData.helper.countofObjs)
+        Assert.Equal(mathCalc.convertToString(expected.Sum(Function(e) e.Item1)), apprun.mydata1.activeData.cumulative.length)
+        Assert.Equal(mathCalc.convertToString(expected.Sum(Function(e) e.Item2)), apprun.mydata1.activeData.cumulative.area)
 
         list(0).pinned = True
         selectObjects(doc, ids(1))

@@ -163,7 +163,7 @@ Public Class settings1
         End Get
         Set(value As Boolean)
             _cumulativeSumAsDisplayed = value
-            OnPropertyChanged(New PropertyChangedEventArgs("cumulativeSumAsDisplayed"))
+            OnPropertyChanged(New PropertyChangedEventArgs("precisionAsDisplayed"))
             apprun.recalcCurValues()
             saveSettings()
         End Set
