@@ -100,8 +100,8 @@ Public Class TrackingTests
 
     ''' <summary>
     ''' Each drawing keeps its own list: its pinned objects, and a selection made while it was in the
-    ''' background. Closing another drawing leaves it so; closing the last one goes on to hide the
-    ''' palette, which can't be built here (WPF).
+    ''' background. Closing another drawing leaves it so; closing the last one empties the list and
+    ''' goes on to hide the palette, which can't be built here (WPF), so that step fails.
     ''' </summary>
     <Fact>
     Public Sub EachDrawingKeepsItsOwnList()
