@@ -87,6 +87,24 @@ Public Class TrackingTests
         Assert.False(data.live.isActive)
     End Sub
 
+    ''' <summary>
+    ''' While the palette is hidden (its Hide state) the list stands still; shown again (ELNEBEX) it
+    ''' takes up the current selection.
+    ''' </summary>
+    <Fact>
+    Public Sub AHiddenPaletteCatchesUpWhenShown()
+        Dim doc As Document = openDrawing("hidden.dwg")
+        Dim ids = lineAndCircle(doc)
+        sve.ap.acTrackObjects = False
+        Try
+            selectObjects(doc, ids)
+            Assert.Empty(data.lengthAreaList)
+        Finally
+            sve.ap.acTrackObjects = True
+        End Try
+        Assert.Equal(ids, data.lengthAreaList.Select(Function(o) o.oid))
+    End Sub
+
     <Fact>
     Public Sub ALayoutChangeEmptiesTheList()
         Dim doc As Document = openDrawing("layout.dwg")
