@@ -83,18 +83,12 @@ Public Class mymathparser
         End Get
     End Property
     ''' <summary>
-    ''' Used as instance(formula); a formula that can't be tokenized gives Nothing and sets hasError,
-    ''' so evaluating it reports the error.
+    ''' Used as instance(formula); it resets hasError but does not catch exceptions from tokenizing.
     ''' </summary>
     Default Public ReadOnly Property getTokenizedFormula(ByVal formula As String) As ReadOnlyCollection(Of String)
         Get
             hasError = False
-            Try
-                Return myparser.GetTokens(formula)
-            Catch ex As Exception
-                hasError = True
-                Return Nothing
-            End Try
+            Return myparser.GetTokens(formula)
         End Get
     End Property
     ''' <summary>

@@ -137,7 +137,8 @@ Namespace mparserNonIL
 #Region "tokens"
         ''' <summary>
         ''' Tokens are numbers in the culture ("1,5" in hr-HR), names, quoted strings ("" inside for
-        ''' a quote) and one-character operators. Throws on a character it does not know.
+        ''' a quote) and one-character operators. A character it does not know, or a quote that is
+        ''' never closed, is a token of its own, which Parse refuses.
         ''' </summary>
         Public Function GetTokens(formula As String) As ObjectModel.ReadOnlyCollection(Of String)
             Dim tokens As New List(Of String)
@@ -171,13 +172,14 @@ Namespace mparserNonIL
                 ElseIf c = """"c Then
                     Do
                         i = formula.IndexOf(""""c, i + 1)
-                        If i < 0 Then Throw New FormatException("Text without its closing quote.")
+                        If i < 0 Then Exit Do
                         i += 1
                     Loop While i < formula.Length AndAlso formula(i) = """"c
+                    If i < 0 Then i = start + 1
                 ElseIf "+-*/^&();".IndexOf(c) >= 0 OrElse (c = ","c AndAlso dec <> ",") Then
                     i += 1
                 Else
-                    Throw New FormatException("Unknown character '" & c & "' at " & (i + 1) & ".")
+                    i += 1
                 End If
                 tokens.Add(formula.Substring(start, i - start))
             Loop
@@ -288,7 +290,7 @@ Namespace mparserNonIL
                 Dim inner As Object = parseConcat()
                 If Not accept(")") Then Throw New FormatException("Missing ')'.")
                 Return inner
-            ElseIf t.StartsWith("""") Then
+            ElseIf t.StartsWith("""") AndAlso t.Length > 1 Then
                 Return t.Substring(1, t.Length - 2).Replace("""""", """")
             ElseIf Char.IsLetter(t(0)) OrElse t(0) = "_"c Then
                 If accept("(") Then Return {callFunction(t)}
