@@ -10,12 +10,6 @@ Imports Xunit
 Public Class InsertTests
     Implements IDisposable
 
-    Private ReadOnly Property data As mydataholder1
-        Get
-            Return apprun.mydata1.activeData
-        End Get
-    End Property
-
     Private ReadOnly Property doc As Document
         Get
             Return Core.Application.DocumentManager.MdiActiveDocument

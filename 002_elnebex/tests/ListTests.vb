@@ -12,12 +12,6 @@ Imports Xunit
 ''' pinning and the list's own selection, tags, formulas, settings and the theme.
 ''' </summary>
 Public Class ListTests
-    Private Shared ReadOnly Property data As mydataholder1
-        Get
-            Return apprun.mydata1.activeData
-        End Get
-    End Property
-
     ''' <summary>lista1's selection (Select all, Select none) hands each item over, then the totals.</summary>
     Private Shared Sub selectInList(ParamArray selected As Boolean())
         For i = 0 To selected.Length - 1

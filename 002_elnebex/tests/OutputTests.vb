@@ -49,12 +49,6 @@ End Module
 Public Class OutputTests
     Implements IDisposable
 
-    Private ReadOnly Property data As mydataholder1
-        Get
-            Return apprun.mydata1.activeData
-        End Get
-    End Property
-
     Public Sub Dispose() Implements IDisposable.Dispose
         resetSettings()
     End Sub

@@ -10,12 +10,6 @@ Imports Xunit
 ''' curves being drawn, layouts, and the drawings opened, switched and closed.
 ''' </summary>
 Public Class TrackingTests
-    Private Shared ReadOnly Property data As mydataholder1
-        Get
-            Return apprun.mydata1.activeData
-        End Get
-    End Property
-
     Friend Shared Function lineAndCircle(doc As Document) As ObjectId()
         Return addEntities(doc, New Line(Point3d.Origin, New Point3d(3, 4, 0)), New Circle(New Point3d(10, 0, 0), Vector3d.ZAxis, 1))
     End Function

@@ -9,6 +9,13 @@ Imports Autodesk.AutoCAD.DatabaseServices
 ''' and formulas, and the tracking that the palette's Show state turns on.
 ''' </summary>
 Public Module started
+    ''' <summary>The data of the active drawing, which the palette shows.</summary>
+    Public ReadOnly Property data As business.mydataholder1
+        Get
+            Return business.apprun.mydata1.activeData
+        End Get
+    End Property
+
     Public Function openDrawing(name As String) As Document
         Dim doc As Document = Core.Application.DocumentManager.Add(name)
         doc.Editor.Output = New StringWriter
