@@ -132,6 +132,7 @@ namespace AutoCAD2015.Tests
       Add(new Arc(new Point3d(0, 0, 0), 3, 0, Math.PI));
       Add(Polyline(true, 0, 0, 0, 10, 0, 0, 10, 10, 0, 0, 10, 0));
       Add(Polyline(false, 0, 0, 0, 10, 0, 1, 10, 10, 0));
+      Add(Polyline(true, 0, 20, 0, 20, 20, 0, 20, 26, 0, 0, 26, 0));
 
       Offset(SelectionType.All, "", "Use Source Layer", false, 2, -4);
 
@@ -140,7 +141,7 @@ namespace AutoCAD2015.Tests
       Assert.Equal(new[]
       {
         "-2,-2,0 12,-2,0 12,12,0 -2,12,0", "4,4,0 6,4,0 6,6,0 4,6,0",
-        "0,2,0 10,2,1 10,8,0", "0,-4,0 10,-4,1 10,14,0",
+        "0,2,0 10,2,1 10,8,0", "0,-4,0 10,-4,1 10,14,0", "-2,18,0 22,18,0 22,28,0 -2,28,0",
       }, Made<Polyline>().Select(Vertices));
     }
 
@@ -162,6 +163,22 @@ namespace AutoCAD2015.Tests
       Offset(type, line + "\n0,1\n", choice, false, 1);
 
       Assert.Equal(layer, Made<Line>().Single().Layer);
+    }
+
+    [Fact]
+    public void HelpOpensThePageThatTheBuildPutsBesideTheAssemblysFolder()
+    {
+      var help = (EventHandler)Delegate.CreateDelegate(typeof(EventHandler), new MultipleOffset(), "_mPalette_HelpRequested");
+      TextWriter console = Console.Out;
+      var host = new StringWriter();
+      Console.SetOut(host);
+      try { help(null, EventArgs.Empty); }
+      finally { Console.SetOut(console); }
+
+      // The handler writes the path with backslashes, as the host on Windows reads it.
+      string page = host.ToString().Trim().Substring("Help: ".Length).Replace('\\', Path.DirectorySeparatorChar);
+      Assert.Equal("index.html", Path.GetFileName(page));
+      Assert.Contains("Multiple Offset", File.ReadAllText(Path.GetFullPath(page)));
     }
 
     [Theory]

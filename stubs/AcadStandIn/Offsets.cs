@@ -3,8 +3,10 @@
 // curve is a new curve with the source's entity properties (layer, linetype ...). A negative distance makes
 // a circle or arc smaller and a closed polyline go inward; a line or an open polyline (by its first segment)
 // goes toward smaller X, or smaller Y when that segment runs along X. An arc or circle shrunk to radius 0 or
-// less throws eInvalidOffset. A polyline's offset moves each segment and joins two straight ones at their
-// intersection; other joins that do not meet get a straight piece between them.
+// less throws eInvalidOffset, and so does a polyline whose offset shrinks a bulged segment so, or turns a
+// straight one back against its source's direction (a closed one offset inward past its collapse). A
+// polyline's offset moves each segment and joins two straight ones at their intersection; other joins that
+// do not meet get a straight piece between them.
 using System;
 using System.Collections.Generic;
 using System.Reflection;
@@ -95,12 +97,26 @@ namespace Autodesk.AutoCAD.DatabaseServices
       }
 
       var moved = segments.ConvertAll(s => OffsetMath.Move(s, left));
+      // Where each moved segment meets the one before it, when both are straight.
+      var corners = moved.ConvertAll(s => (Point3d?)null);
+      for (int i = Closed ? 0 : 1; i < moved.Count; i++)
+      {
+        var before = moved[(i + moved.Count - 1) % moved.Count];
+        if (before.Item3 == 0 && moved[i].Item3 == 0) corners[i] = OffsetMath.Intersect(before.Item1, before.Item2, moved[i].Item1, moved[i].Item2);
+      }
+      // A straight segment that its corners turn back against its source's direction has collapsed.
+      for (int i = 0; i < moved.Count; i++)
+      {
+        Vector3d along = (corners[(i + 1) % moved.Count] ?? moved[i].Item2) - (corners[i] ?? moved[i].Item1);
+        if (moved[i].Item3 == 0 && along.DotProduct(segments[i].Item2 - segments[i].Item1) < 0)
+          throw new Runtime.Exception(ErrorStatus.InvalidOffset);
+      }
       var result = new Polyline { Closed = Closed, Elevation = Elevation, Normal = Normal };
       for (int i = Closed ? 0 : 1; i < moved.Count; i++)
       {
         var before = moved[(i + moved.Count - 1) % moved.Count];
         var s = moved[i];
-        Point3d? corner = before.Item3 == 0 && s.Item3 == 0 ? OffsetMath.Intersect(before.Item1, before.Item2, s.Item1, s.Item2) : null;
+        Point3d? corner = corners[i];
         if (corner == null && before.Item2.DistanceTo(s.Item1) > 1e-9) Add(result, before.Item2, 0);
         Add(result, corner ?? s.Item1, s.Item3);
       }
