@@ -23,6 +23,7 @@ namespace AutoCAD2015
     private static PaletteSet _ps;
     private static MOffsetPalette _mPalette;
     private static bool _psVisibilityState;
+    private static bool _psHiddenForWindow;
 
     [CommandMethod("MALI", "MOF", null, CommandFlags.Modal, null, "index.html", null)]
     public void Mof()
@@ -76,14 +77,17 @@ namespace AutoCAD2015
     private void DocumentWindowCollection_DocumentWindowActivated(object sender,
                                                                   DocumentWindowActivatedEventArgs e)
     {
-      // If there is no active document, store the PaletteSet visibility state and hide it
+      // If there is no active document, store the PaletteSet visibility state and hide it; the
+      // state is restored only by the next document window, so a palette the user closed stays closed.
       if (!(e.DocumentWindow.Document is Document))
       {
         _psVisibilityState = _ps.Visible;
         _ps.Visible = false;
+        _psHiddenForWindow = true;
         return;
       }
-      _ps.Visible = _psVisibilityState;
+      if (_psHiddenForWindow) _ps.Visible = _psVisibilityState;
+      _psHiddenForWindow = false;
     }
 
 
@@ -273,10 +277,10 @@ namespace AutoCAD2015
       // Filter for object types
       TypedValue[] selTypes = new TypedValue[1];
       // DXF type names must match the classes allowed in the single-pick prompt so both modes
-      // accept the same curves.
+      // accept the same curves; old-style 2D and 3D polylines are both POLYLINE.
       selTypes.SetValue(
         new TypedValue((int) DxfCode.Start,
-                       "CIRCLE,LINE,XLINE,LWPOLYLINE,POLYLINE2D,POLYLINE3D,ARC,RAY,SPLINE,ELLIPSE"), 0);
+                       "CIRCLE,LINE,XLINE,LWPOLYLINE,POLYLINE,ARC,RAY,SPLINE,ELLIPSE"), 0);
       return new SelectionFilter(selTypes);
     }
   }
@@ -374,6 +378,10 @@ namespace AutoCAD2015
                 }
               }
             }
+            else
+            {
+              DisposeCurves(_offsetDbObjectCollection);
+            }
             _baseCurve.Unhighlight();
           }
           ed.WriteMessage("\n");
@@ -423,7 +431,9 @@ namespace AutoCAD2015
     {
       // The collection is rebuilt on every redraw from the current side, so after Drag returns OK
       // it holds exactly the curves last previewed; StartJig appends these same objects rather
-      // than computing them again.
+      // than computing them again. The curves of the previous preview are not in the database and
+      // are disposed.
+      DisposeCurves(_offsetDbObjectCollection);
       _offsetDbObjectCollection.Clear();
       // Before the first sample the direction is null and is treated as negative.
       int direction = _currDirection != null && _currDirection.Value ? 1 : -1;
@@ -463,11 +473,26 @@ namespace AutoCAD2015
       // side is chosen by default.
       if (positiveOffsetDbObjectCollection.Count == 0 || negativeOffsetDbObjectCollection.Count == 0)
       {
+        DisposeCurves(new[] { positiveOffsetDbObjectCollection, negativeOffsetDbObjectCollection });
         return true;
       }
       double positiveDistanceTo = ((Curve) positiveOffsetDbObjectCollection[0]).GetClosestPointTo(_currPoint, true).DistanceTo(_currPoint);
       double negativeDistanceTo = ((Curve) negativeOffsetDbObjectCollection[0]).GetClosestPointTo(_currPoint, true).DistanceTo(_currPoint);
+      DisposeCurves(new[] { positiveOffsetDbObjectCollection, negativeOffsetDbObjectCollection });
       return positiveDistanceTo <= negativeDistanceTo;
+    }
+
+
+    /// <summary>
+    /// Disposes curves that were made but not added to the drawing, and their collections.
+    /// </summary>
+    private static void DisposeCurves(IEnumerable<DBObjectCollection> collections)
+    {
+      foreach (DBObjectCollection collection in collections)
+      {
+        foreach (DBObject obj in collection) obj.Dispose();
+        collection.Dispose();
+      }
     }
   }
 }

@@ -2,9 +2,12 @@ using System;
 using System.Collections.Generic;
 using System.IO;
 using System.Linq;
+using System.Reflection;
 using Autodesk.AutoCAD.ApplicationServices;
 using Autodesk.AutoCAD.DatabaseServices;
+using Autodesk.AutoCAD.EditorInput;
 using Autodesk.AutoCAD.Geometry;
+using Autodesk.AutoCAD.Windows;
 using UIforms;
 using Xunit;
 using Core = Autodesk.AutoCAD.ApplicationServices.Core;
@@ -143,6 +146,41 @@ namespace AutoCAD2015.Tests
         "-2,-2,0 12,-2,0 12,12,0 -2,12,0", "4,4,0 6,4,0 6,6,0 4,6,0",
         "0,2,0 10,2,1 10,8,0", "0,-4,0 10,-4,1 10,14,0", "-2,18,0 22,18,0 22,28,0 -2,28,0",
       }, Made<Polyline>().Select(Vertices));
+    }
+
+    [Fact]
+    public void TheSelectionModesTakeOldStylePolylinesAsTheSinglePickDoes()
+    {
+      Add(new Polyline2d());
+      Add(new Polyline3d());
+      Add(new DBText { TextString = "no curve" });
+      var filter = (SelectionFilter)typeof(MultipleOffset).GetMethod("GetSelectionFilter", BindingFlags.NonPublic | BindingFlags.Instance)
+        .Invoke(new MultipleOffset(), null);
+
+      Assert.Equal(2, _doc.Editor.SelectAll(filter).Value.Count);
+    }
+
+    [Fact]
+    public void APaletteHiddenForAWindowWithoutADrawingComesBackButOneTheUserClosedStaysClosed()
+    {
+      var palette = new PaletteSet("Multiple Offset") { Visible = true };
+      typeof(MultipleOffset).GetField("_ps", BindingFlags.NonPublic | BindingFlags.Static).SetValue(null, palette);
+      typeof(MultipleOffset).GetField("_psVisibilityState", BindingFlags.NonPublic | BindingFlags.Static).SetValue(null, true);
+      var activated = (DocumentWindowActivatedEventHandler)Delegate.CreateDelegate(typeof(DocumentWindowActivatedEventHandler),
+        new MultipleOffset(), "DocumentWindowCollection_DocumentWindowActivated");
+      Application.DocumentWindowCollection.DocumentWindowActivated += activated;
+      try
+      {
+        Application.DocumentWindowCollection.Activate("start page");
+        Assert.False(palette.Visible);
+        Application.DocumentWindowCollection.Activate(_doc);
+        Assert.True(palette.Visible);
+
+        palette.Visible = false;
+        Application.DocumentWindowCollection.Activate(_doc);
+        Assert.False(palette.Visible);
+      }
+      finally { Application.DocumentWindowCollection.DocumentWindowActivated -= activated; }
     }
 
     [Theory]
