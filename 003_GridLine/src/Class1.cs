@@ -345,8 +345,7 @@ namespace GridLine
 									tstrtEnd.AlignmentPoint = tPointEnd;
 
 									// Both circles and texts are always built, but only the chosen
-									// ends are appended; unappended ones are not added to the
-									// drawing.
+									// ends are appended; unappended ones are disposed.
 									if (addLabelTo == "Start")
 									{
 										modelSpace.AppendEntity(circleStart);
@@ -355,6 +354,8 @@ namespace GridLine
 										modelSpace.AppendEntity(tstrtStart);
 										tr.AddNewlyCreatedDBObject(tstrtStart, true);
 
+										circleEnd.Dispose();
+										tstrtEnd.Dispose();
 									}
 									else if (addLabelTo == "End")
 									{
@@ -363,6 +364,9 @@ namespace GridLine
 
 										modelSpace.AppendEntity(tstrtEnd);
 										tr.AddNewlyCreatedDBObject(tstrtEnd, true);
+
+										circleStart.Dispose();
+										tstrtStart.Dispose();
 									}
 									else
 									{
