@@ -19,35 +19,28 @@ namespace Autodesk.AutoCAD.GraphicsInterface
 
 namespace Autodesk.AutoCAD.DatabaseServices
 {
-  /// <summary>
-  /// An axis-aligned box. The default value, and a box made from a min above its max, is the empty box
-  /// (1E+20 down to -1E+20), which any point or box added replaces; adding an empty box changes nothing.
-  /// </summary>
+  /// <summary>An axis-aligned box; the default value is the box at the origin.</summary>
   public partial struct Extents3d
   {
     private Point3d _min, _max;
-    private bool _set;
 
     public Extents3d(Point3d min, Point3d max)
     {
       _min = min;
       _max = max;
-      _set = min.X <= max.X && min.Y <= max.Y && min.Z <= max.Z;
     }
 
-    public Point3d MinPoint => _set ? _min : new Point3d(1e20, 1e20, 1e20);
-    public Point3d MaxPoint => _set ? _max : new Point3d(-1e20, -1e20, -1e20);
+    public Point3d MinPoint => _min;
+    public Point3d MaxPoint => _max;
 
     public void AddPoint(Point3d point)
     {
-      _min = new Point3d(Math.Min(MinPoint.X, point.X), Math.Min(MinPoint.Y, point.Y), Math.Min(MinPoint.Z, point.Z));
-      _max = new Point3d(Math.Max(MaxPoint.X, point.X), Math.Max(MaxPoint.Y, point.Y), Math.Max(MaxPoint.Z, point.Z));
-      _set = true;
+      _min = new Point3d(Math.Min(_min.X, point.X), Math.Min(_min.Y, point.Y), Math.Min(_min.Z, point.Z));
+      _max = new Point3d(Math.Max(_max.X, point.X), Math.Max(_max.Y, point.Y), Math.Max(_max.Z, point.Z));
     }
 
     public void AddExtents(Extents3d src)
     {
-      if (!src._set) return;
       AddPoint(src._min);
       AddPoint(src._max);
     }
@@ -55,7 +48,6 @@ namespace Autodesk.AutoCAD.DatabaseServices
     /// <summary>Becomes the box around the transformed corners.</summary>
     public void TransformBy(Matrix3d transform)
     {
-      if (!_set) return;
       Point3d a = _min, b = _max;
       for (int i = 0; i < 8; i++)
       {
@@ -65,7 +57,7 @@ namespace Autodesk.AutoCAD.DatabaseServices
       }
     }
 
-    public override string ToString() => "(" + MinPoint + "," + MaxPoint + ")";
+    public override string ToString() => "(" + _min + "," + _max + ")";
   }
 
   public abstract partial class DBObject

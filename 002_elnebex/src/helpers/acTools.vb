@@ -134,24 +134,26 @@ Public Class acTools
 
                         ' An xline has no finite extents, so a box 200 units square around its
                         ' base point stands in for it.
-                        extents.AddPoint(
-               New Point3d(xltmp.BasePoint.X - 100, xltmp.BasePoint.Y - 100, xltmp.BasePoint.Z))
-                        extents.AddPoint(
+                        singleobjectextents = New Extents3d(
+               New Point3d(xltmp.BasePoint.X - 100, xltmp.BasePoint.Y - 100, xltmp.BasePoint.Z),
               New Point3d(xltmp.BasePoint.X + 100, xltmp.BasePoint.Y + 100, xltmp.BasePoint.Z))
 
 
                     Else
 
                         Dim te As Extents3d = acEnt.GeometricExtents
-                        extents.AddExtents(acEnt.GeometricExtents)
+                        singleobjectextents = acEnt.GeometricExtents
                     End If
 
                 Catch ex2 As Autodesk.AutoCAD.Runtime.Exception
                     ' If an entity has no geometric extents, the whole drawing extents are used
                     ' for it.
-                    extents.AddPoint(acCurDb.Extmax)
-                    extents.AddPoint(acCurDb.Extmin)
+                    singleobjectextents = New Extents3d(acCurDb.Extmax, acCurDb.Extmax)
+                    singleobjectextents.AddPoint(acCurDb.Extmin)
                 End Try
+                ' A new Extents3d is the box at the origin, so the first object's box replaces it
+                ' and the others are added to that.
+                If objectId = oids(0) Then extents = singleobjectextents Else extents.AddExtents(singleobjectextents)
             Next
         End Using
 
