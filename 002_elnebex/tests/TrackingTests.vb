@@ -130,6 +130,8 @@ Public Class TrackingTests
         dm.MdiActiveDocument = a
         Assert.Equal(idsA, data.lengthAreaList.Select(Function(o) o.oid))
         b.CloseAndDiscard()
+        selectObjects(a, idsA(1))
+        Assert.Equal(idsA, data.lengthAreaList.Select(Function(o) o.oid))
         openDrawing("c.dwg")
         dm.MdiActiveDocument = a
         Assert.Equal({idsA(0)}, data.lengthAreaList.Select(Function(o) o.oid))

@@ -171,6 +171,10 @@ Public Class aplikacija
     Private Sub one_doc_removed(o As Object, dca As DocumentCollectionEventArgs)
         ' na zatvaranju crteza
 
+        ' A drawing that was never activated was never registered, so there is nothing to drop.
+        If Not files.ContainsKey(dca.Document) Then Exit Sub
+        Dim wasShown As Boolean = aktivni_podatci Is files.Item(dca.Document).podaci
+
         If files.Item(dca.Document).isFullTracked Then
             acbusiness.docCloseClean()
 
@@ -183,15 +187,20 @@ Public Class aplikacija
 
         ' makni closed
         files.Remove(dca.Document)
+        ' The names are read anew first, as a drawing saved under a new name is listed by its old one.
+        provjeri_SAVEAS(dca.Document)
         Me.acOpenFiles.Remove(dca.Document.Name)
 
-        ' The closed drawing may not be the active one, but the controls are still reset to empty
-        ' data until the next activation loads real data.
-        aktivni_podatci = New podaci ' kontrole su se reconnectale sa null
-        refresh_display_controls()
+        ' When the closed drawing's data was shown, the controls are reset to empty data until the
+        ' next activation loads real data; a drawing closed in the background leaves the active
+        ' one's data shown.
+        If wasShown Then
+            aktivni_podatci = New podaci ' kontrole su se reconnectale sa null
+            refresh_display_controls()
+        End If
 
-        ' The palette is hidden only when the name list is empty, so it relies on acOpenFiles
-        ' staying in step with files.
+        ' The palette is hidden only when the name list, read anew above, is empty: no drawing is
+        ' left open.
         If Me.acOpenFiles.Count = 0 Then lastDocClosed()
 
     End Sub
