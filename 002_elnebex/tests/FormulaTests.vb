@@ -32,6 +32,12 @@ Public Class FormulaTests
     End Sub
 
     <Fact>
+    Public Sub NumbersInTextTakeTheDefaultTwoDecimalsBeforeAnySetting()
+        eval("tag & "" "" & L & "" "" & (L-L)")
+        Assert.Equal("W1 2.50 0.00", parser.getText)
+    End Sub
+
+    <Fact>
     Public Sub TextResultWithTagAndBadFormula()
         parser.roundResultDecimals = 2
         parser.trimResultTrailingZeros = True

@@ -32,9 +32,10 @@ Namespace mparserNonIL
             End Set
         End Property
         ''' <summary>
-        ''' This stays in use until either setter rebuilds it.
+        ''' This stays in use until either setter rebuilds it; it is what setFormatSpecifier makes of
+        ''' the defaults (two decimals, zeros kept).
         ''' </summary>
-        Private formatSpecifier As String = "###,###.#" 'default value
+        Private formatSpecifier As String = "N2" 'default value
         ReadOnly Property getFormatSpecifier As String
             Get
                 Return formatSpecifier
