@@ -104,6 +104,17 @@ Public Class InsertTests
         Assert.Equal(Math.Atan2(8, 6), aligned.Rotation, 9)
     End Sub
 
+    ''' <summary>A label turned to read along its object is never upside down, whatever the UCS.</summary>
+    <Theory>
+    <InlineData(53, 0)>
+    <InlineData(200, 0)>
+    <InlineData(53, 150)>
+    <InlineData(10, 300)>
+    Public Sub MostReadableLabelsPointRightInTheUcs(angle As Double, ucsAngle As Double)
+        Dim ucs As CoordinateSystem3d = Matrix3d.Rotation(ucsAngle * Math.PI / 180, Vector3d.ZAxis, Point3d.Origin).CoordinateSystem3d
+        Assert.True(Math.Cos(insertToObject.toMostReadable(angle * Math.PI / 180, ucs, True)) > 0)
+    End Sub
+
     ''' <summary>Labels as fields show, once evaluated, the values the list shows, at any scale.</summary>
     <Fact>
     Public Sub FieldLabelsEvaluateToTheListedValues()
@@ -167,6 +178,12 @@ Public Class InsertTests
             ' The circle's 12.57 is no allowed Count, so Count keeps its 1.
             Assert.Equal({"20.00 0.00 20 20", "24.00 8.00 24 24", "12.57 3.14 12.57 1", "56.57 11.14 56.57 1"}, shown)
         End Using
+
+        ' A checked dynamic property whose formula was unset keeps its value.
+        map(2).indexOfFunction = -1
+        Assert.True(data.recalcAllAndInsertAsBlock())
+        Dim widths = entitiesOf(Of BlockReference)(doc).Skip(5).Select(Function(b) b.DynamicBlockReferencePropertyCollection(0).Value)
+        Assert.Equal({1.0, 1.0, 1.0}, widths)
     End Sub
 
     ''' <summary>A cancelled prompt or a pick of the wrong kind of object ends each job with the drawing as it was.</summary>

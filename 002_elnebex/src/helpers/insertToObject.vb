@@ -242,11 +242,12 @@ Public Class insertToObject
             For Each dbrp As DynamicBlockReferenceProperty In props
                 If Not dbrp.ReadOnly Then
                     ' The first checked dynamic entry whose name equals the property name supplies
-                    ' the value.
+                    ' the value; as for attributes, a negative index means no formula is bound.
                     Dim attfunction = blkmap.attnameToFormulaList _
                         .Where(Function(x) x.isChecked AndAlso x.attribName = dbrp.PropertyName AndAlso x.isDynamic) _
                         .FirstOrDefault
-                    If attfunction IsNot Nothing Then
+                    If attfunction IsNot Nothing AndAlso attfunction.indexOfFunction >= 0 AndAlso
+                       fresList.Count > 0 Then
                         Dim fresItem As formulaResItem = fresList(attfunction.indexOfFunction)
 
                         Select Case dbrp.PropertyTypeCode
@@ -428,6 +429,7 @@ colordone:
             acTxT.Normal = normal
             acTxT.TextString = text
             acTxT.Justify = orientation
+            acTxT.Rotation = rotation
             ' With a justification other than base-left, AutoCAD positions the text by
             ' AlignmentPoint.
             acTxT.AlignmentPoint = insPoint3d
@@ -603,8 +605,9 @@ colordone:
         ' test uses.
         angleRAD -= ucsValue
         ' Angles between 90 and 270 degrees would draw the label upside down, so they are turned
-        ' by 180 degrees. Example: 3.5 rad becomes about 0.36 rad. An angle at or below zero after
-        ' the UCS subtraction is never flipped.
+        ' by 180 degrees. Example: 3.5 rad becomes about 0.36 rad. A negative angle after the UCS
+        ' subtraction is first taken into the range 0 to 2 pi.
+        If angleRAD < 0 Then angleRAD += 2 * Math.PI
         If angleRAD > Math.PI / 2 AndAlso angleRAD <= (Math.PI * 1.5) Then
             angleRAD -= Math.PI
         End If
@@ -632,6 +635,10 @@ colordone:
                     If tgc.IsOn(point) Then
                         objcoll.Remove(tcurve)
                         tgc.Dispose()
+                        ' The segments left in the collection are not returned, so they are disposed.
+                        For Each rest As DBObject In objcoll
+                            rest.Dispose()
+                        Next
                         objcoll.Dispose()
                         Return tcurve
                     End If
