@@ -54,7 +54,7 @@ Public Class acParametrics
     End Sub
 
     ''' <summary>
-    ''' Adds a Vertical constraint on the first vertex of ent1 alone.
+    ''' Adds a Vertical constraint between the first edge of curve1 and the first vertex of ent1.
     ''' </summary>
     Sub SetEntColinear(curve1 As Curve, ent1 As Entity, trans As Transaction)
 
@@ -85,8 +85,9 @@ Public Class acParametrics
                     Dim cstGeom As ConstrainedGeometry = Me.AddConstrainedGeometry(conGrp, subEntPath2)
                 Catch ex As Autodesk.AutoCAD.Runtime.Exception
                 End Try
-                Dim cstGeomArr(0) As FullSubentityPath
-                cstGeomArr(0) = subEntPath2
+                Dim cstGeomArr(1) As FullSubentityPath
+                cstGeomArr(0) = subEntPath
+                cstGeomArr(1) = subEntPath2
                 conGrp.AddGeometricalConstraint(GeometricalConstraint.ConstraintType.Vertical, cstGeomArr)
             End Using
             trans2.Commit()
@@ -860,7 +861,7 @@ Public Class acParametrics
             Dim subEntKeyPntPath2 As FullSubentityPath
 
             Me.CreateSubEntityPath(curve1, curvePnt1, subEntEdgePath1, subEntKeyPntPath1, trans2)
-            Me.CreateSubEntityPath(curve1, curvePnt2, subEntEdgePath2, subEntKeyPntPath2, trans2)
+            Me.CreateSubEntityPath(curve2, curvePnt2, subEntEdgePath2, subEntKeyPntPath2, trans2)
             Dim cstGeom1 As ConstrainedGeometry = Nothing
             Dim cstGeom2 As ConstrainedGeometry = Nothing
             Using conGrp As Assoc2dConstraintGroup = trans2.GetObject(ConGrpID, 1, False)
@@ -907,7 +908,7 @@ Public Class acParametrics
             Dim subEntKeyPntPath2 As FullSubentityPath
 
             Me.CreateSubEntityPath(curve1, curvePnt1, subEntEdgePath1, subEntKeyPntPath1, trans2)
-            Me.CreateSubEntityPath(curve1, curvePnt2, subEntEdgePath2, subEntKeyPntPath2, trans2)
+            Me.CreateSubEntityPath(curve2, curvePnt2, subEntEdgePath2, subEntKeyPntPath2, trans2)
             Dim cstGeom1 As ConstrainedGeometry = Nothing
             Dim cstGeom2 As ConstrainedGeometry = Nothing
             Using conGrp As Assoc2dConstraintGroup = trans2.GetObject(ConGrpID, 1, False)
@@ -1193,7 +1194,7 @@ Public Class acParametrics
             Dim bOldValue As Boolean = AssocDimDependencyBodyBase.SetEraseDimensionIfDependencyIsErased(False)
 
 
-            ' Create a radius constraint
+            ' Create a diameter constraint
             ' Add the entities to the constraint group
             Dim conGrpID As ObjectId = Me.GetConstraintGroup(True, trans2)
 
@@ -1205,10 +1206,10 @@ Public Class acParametrics
                 Catch ex As Autodesk.AutoCAD.Runtime.Exception
                 End Try
 
-                ' The constraint type is CircleRadius, so the variable's value is applied as a
-                ' radius.
+                ' The constraint type is CircleDiameter, so the variable's value is applied as a
+                ' diameter, as the dimension shows it.
                 conGrp.AddRadiusDiameterConstraint(cstGeom,
-                     RadiusDiameterConstraint.RadDiaConstrType.CircleRadius, assocValueDepID, dependencyId1)
+                     RadiusDiameterConstraint.RadDiaConstrType.CircleDiameter, assocValueDepID, dependencyId1)
 
                 AssocDimDependencyBodyBase.SetEraseDimensionIfDependencyIsErased(bOldValue)
             End Using
@@ -1385,20 +1386,18 @@ Public Class acParametrics
 
     ''' <summary>
     ''' Returns the associative network kept under strDictionary in the active document's database,
-    ''' creating it when missing. A null id gives Nothing. The network is opened ForRead in a
-    ''' transaction local to this call.
+    ''' creating it when missing. A null id gives Nothing. The network is opened ForRead in the
+    ''' caller's transaction, so it can be used while that transaction is open.
     ''' </summary>
-    Function GetAssociativeNetwork(strDictionary As String) As AssocNetwork
+    Function GetAssociativeNetwork(strDictionary As String, trans As Transaction) As AssocNetwork
         Dim db As Database = Application.DocumentManager.MdiActiveDocument.Database
         Dim assocNet As AssocNetwork = Nothing
 
-        Using trans As Transaction = db.TransactionManager.StartTransaction()
-            Dim network As ObjectId = AssocNetwork.GetInstanceFromDatabase(db, True, strDictionary)
-            ' A new ObjectId is the null id.
-            If network <> New ObjectId Then
-                assocNet = CType(trans.GetObject(network, OpenMode.ForRead), AssocNetwork)
-            End If
-        End Using
+        Dim network As ObjectId = AssocNetwork.GetInstanceFromDatabase(db, True, strDictionary)
+        ' A new ObjectId is the null id.
+        If network <> New ObjectId Then
+            assocNet = CType(trans.GetObject(network, OpenMode.ForRead), AssocNetwork)
+        End If
         Return assocNet
     End Function
 
@@ -1683,8 +1682,8 @@ Public Class acParametrics
     ''' <summary>
     ''' Looks up an AssocVariable by exact name among the actions of sourceObjectID's network, which
     ''' is created when missing. The variable is created when absent, then varExpression is set and
-    ''' evaluated. With duplicate names the first match wins. The variable's id is returned in every
-    ''' case.
+    ''' evaluated. With duplicate names the first match wins. The variable's id is returned, or the
+    ''' null id when the expression was refused or could not be evaluated.
     ''' </summary>
     Function AddOrModifyVariable(varName As String, varExpression As String, sourceObjectID As ObjectId, trans As Transaction) As ObjectId
         Dim db As Database = sourceObjectID.Database
@@ -1734,8 +1733,8 @@ Public Class acParametrics
 
             ' Set the expression and evaluate it
             Dim errString As String = ""
-            ' A Runtime.Exception from SetExpression or evaluation is swallowed and errString is
-            ' not checked, so the id is returned even when the expression was rejected.
+            ' A Runtime.Exception from SetExpression or evaluation is caught; its error, or the one
+            ' the evaluation reports, makes the null id the result.
             Try
                 assocVar.SetExpression(varExpression, "", True, True, errString, False)
 
@@ -1746,8 +1745,9 @@ Public Class acParametrics
                 ' re-evaluating.
                 assocVar.Value = currVal
             Catch ex As Autodesk.AutoCAD.Runtime.Exception
-
+                If errString = "" Then errString = ex.Message
             End Try
+            If errString <> "" Then varID = ObjectId.Null
             trans2.Commit()
         End Using
 
