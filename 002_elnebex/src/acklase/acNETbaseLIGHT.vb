@@ -266,6 +266,12 @@ Public MustInherit Class acNETbaseLIGHT
         End If
     End Function
     ''' <summary>
+    ''' The same identity for collections of a derived type, whose default comparer calls this.
+    ''' </summary>
+    Public Overrides Function Equals(ByVal obj As Object) As Boolean
+        Return TypeOf obj Is acNETbaseLIGHT AndAlso Equals(DirectCast(obj, acNETbaseLIGHT))
+    End Function
+    ''' <summary>
     ''' Hashes the same oid that Equals compares, so the two stay consistent in hash-based
     ''' collections.
     ''' </summary>

@@ -254,7 +254,7 @@ Public Class acObjectTrackedList4(Of T As {New, acNETbaseLIGHT})
         _dictionary.Clear()
         Me.Items.Clear()
         _xrecs.Clear()
-        _oidsSubobjsUpdate = New HashSet(Of ObjectId)
+        _oidsSubojects = New HashSet(Of ObjectId)
         ' New instances, not Clear, so lists already handed to event subscribers are left as they
         ' were.
         _erased = New List(Of T)
@@ -314,7 +314,7 @@ Public Class acObjectTrackedList4(Of T As {New, acNETbaseLIGHT})
 
     Public Sub readUpdateValuesClone(oid As ObjectId, dbobjectAC As Entity)
         Try
-            _dictionary(oid).readUpdateValues(dbobjectAC)
+            _dictionary(oid).readUpdateValuesClone(dbobjectAC)
             RaiseEvent readFinished()
         Catch
             Throw New SystemException("not exits or read error")
@@ -409,9 +409,12 @@ Public Class acObjectTrackedList4(Of T As {New, acNETbaseLIGHT})
     Private Sub acIdle_to_write(ByVal o As Object, ByVal e As EventArgs)
         RemoveHandler Autodesk.AutoCAD.ApplicationServices.Core.Application.Idle, AddressOf acIdle_to_write
         Dim addIdle = (From i In Items Where i.isRequestingWrite)
-        writeValues(addIdle)
-        ' Resetting re-arms the False-to-True change for the next edit.
-        hasNetChangedObjects = False
+        Try
+            writeValues(addIdle)
+        Finally
+            ' Resetting re-arms the False-to-True change for the next edit, also after a failed write.
+            hasNetChangedObjects = False
+        End Try
     End Sub
 
 #Region "call objectmethods"

@@ -102,26 +102,30 @@ Namespace acklase
             ent.Database.DisableUndoRecording(True)
 
             createXrecForEntity = Nothing
+            Try
 
-            If ent.ExtensionDictionary.IsNull Then
-                ' The owner arrives from connect_Xrecord opened ForRead, and creating an extension
-                ' dictionary needs it open for write.
-                ent.UpgradeOpen()
-                ent.CreateExtensionDictionary()
-            End If
+                If ent.ExtensionDictionary.IsNull Then
+                    ' The owner arrives from connect_Xrecord opened ForRead, and creating an extension
+                    ' dictionary needs it open for write.
+                    ent.UpgradeOpen()
+                    ent.CreateExtensionDictionary()
+                End If
 
-            Dim extdict As DBDictionary = trans.GetObject(ent.ExtensionDictionary, OpenMode.ForWrite)
+                Dim extdict As DBDictionary = trans.GetObject(ent.ExtensionDictionary, OpenMode.ForWrite)
 
-            Using acXrecord As New Xrecord
+                Using acXrecord As New Xrecord
 
-                extdict.SetAt(_name, acXrecord)
-                trans.AddNewlyCreatedDBObject(acXrecord, True)
+                    extdict.SetAt(_name, acXrecord)
+                    trans.AddNewlyCreatedDBObject(acXrecord, True)
 
-                createXrecForEntity = acXrecord.ObjectId
+                    createXrecForEntity = acXrecord.ObjectId
 
-            End Using
+                End Using
 
-            ent.Database.DisableUndoRecording(False)
+            Finally
+                ' Recording is switched back on even when creating the record fails.
+                ent.Database.DisableUndoRecording(False)
+            End Try
 
         End Function
 

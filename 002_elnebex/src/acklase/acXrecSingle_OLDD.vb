@@ -134,23 +134,26 @@ Public Class acXrecSingle_OLDD(Of T)
         ' The record is created without undo recording, so undoing the command does not remove it.
         ent.Database.DisableUndoRecording(True)
         Dim return_objid As ObjectId = Nothing
+        Try
+            If ent.ExtensionDictionary.IsNull = True Then
+                ' The entity was opened ForRead in connect_Xrecord, so it must be upgraded before a
+                ' dictionary can be added.
+                ent.UpgradeOpen()
+                ent.CreateExtensionDictionary()
+            End If
 
-        If ent.ExtensionDictionary.IsNull = True Then
-            ' The entity was opened ForRead in connect_Xrecord, so it must be upgraded before a
-            ' dictionary can be added.
-            ent.UpgradeOpen()
-            ent.CreateExtensionDictionary()
-        End If
+            Dim dic As DBDictionary = trans.GetObject(ent.ExtensionDictionary, OpenMode.ForWrite)
+            Using xr As New Xrecord
+                dic.SetAt(_name, xr)
+                trans.AddNewlyCreatedDBObject(xr, True)
 
-        Dim dic As DBDictionary = trans.GetObject(ent.ExtensionDictionary, OpenMode.ForWrite)
-        Using xr As New Xrecord
-            dic.SetAt(_name, xr)
-            trans.AddNewlyCreatedDBObject(xr, True)
-
-            ' The ObjectId is read inside the Using, before the wrapper is disposed.
-            return_objid = xr.ObjectId
-        End Using
-        ent.Database.DisableUndoRecording(False)
+                ' The ObjectId is read inside the Using, before the wrapper is disposed.
+                return_objid = xr.ObjectId
+            End Using
+        Finally
+            ' Recording is switched back on even when creating the record fails.
+            ent.Database.DisableUndoRecording(False)
+        End Try
 
         Return return_objid
     End Function

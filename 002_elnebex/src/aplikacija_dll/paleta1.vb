@@ -20,11 +20,13 @@ Public Class paleta1
         Dim uri As New Uri(codeb)
         Dim filepath As String = Path.GetDirectoryName(uri.LocalPath)
 
-        ' A missing or unreadable icon is ignored and the palette keeps its default icon.
+        ' A missing or unreadable icon is ignored and the palette keeps its default icon. The
+        ' bitmap is disposed, so the file is not kept locked; the icon has its own handle.
         Try
-        Dim myIcon_bmp As System.Drawing.Bitmap = New System.Drawing.Bitmap(filepath + "\icon_32.png")
+        Using myIcon_bmp As System.Drawing.Bitmap = New System.Drawing.Bitmap(filepath + "\icon_32.png")
         Dim myIcon As System.Drawing.Icon = System.Drawing.Icon.FromHandle(myIcon_bmp.GetHicon)
         Me.palset1.Icon = myIcon
+        End Using
 
         Catch
         End Try

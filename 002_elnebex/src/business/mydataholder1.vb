@@ -445,7 +445,7 @@ Public Class mydataholder1
                 cumulative.varsNum("A")(0) = (cumulative.varsNum("As")).Sum
                 cumulative.varsNum("n") = New Double(0) {}
                 cumulative.varsStr("tag") = New String() {"<tag>"}
-                selectedF.EvaluateValues(cumulative.varsNum, Nothing)
+                selectedF.EvaluateValues(cumulative.varsNum, cumulative.varsStr)
                 Dim ii As New formulaResItem With {.resText = selectedF.resultText, .hasError = selectedF.hasError, .isText = selectedF.hasTextResult, .resN = selectedF.resultN}
                 cumulative.listOfFormulaRes.Add(ii)
             Next

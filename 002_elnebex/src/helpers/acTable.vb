@@ -73,6 +73,7 @@ Public Class acTable
             ' leaves the previous defaults and the table untouched.
             startColNum = kom1.Value
             startRowNum = kom2.Value
+            tablesource = kom.StringResult
             insertToExistingAcTable(asd.ObjectId, startColNum, startRowNum, objects, cumulative, showN, showL, showA, showF, addSum, useFields)
         End If
 

@@ -192,10 +192,10 @@ Public Class settings1
         Set(value As String)
             _displaycultureUnits = value
             OnPropertyChanged(New PropertyChangedEventArgs("displaycultureUnits"))
-            OnPropertyChanged(New PropertyChangedEventArgs("cultureNum"))
             ' CreateSpecificCulture turns a neutral name into a specific culture. Names offered by
             ' culturesCombo are already specific.
             _culturenum = CultureInfo.CreateSpecificCulture(_displaycultureUnits)
+            OnPropertyChanged(New PropertyChangedEventArgs("cultureNum"))
             apprun.recalcCurValues()
             saveSettings()
         End Set
