@@ -432,7 +432,7 @@ namespace GridLine
 		private Line gridLine;
 		private Point3d endPoint;
 
-		public GridLineJig(Line line) : base((Entity)line)
+		public GridLineJig(Line line) : base(line)
 		{
 			gridLine = line;
 		}
