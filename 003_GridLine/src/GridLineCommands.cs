@@ -401,9 +401,9 @@ namespace GridLine
 						else
 						{
 							lblIndex++;
-							// Index 25 is Z, the last member of Labels; wrapping keeps
-							// Enum.GetName from returning null.
-							if (lblIndex > 25) lblIndex = 0;
+							// Z is the last member of Labels; wrapping keeps Enum.GetName
+							// from returning null.
+							if (lblIndex > (int)Labels.Z) lblIndex = 0;
 							gridLabel = Enum.GetName(typeof(Labels), lblIndex);
 						}
 
