@@ -186,8 +186,8 @@ namespace GridLine
 									Point3d tPointEnd;
 									Circle circleStart;
 									Circle circleEnd;
-									DBText tstrtStart;
-									DBText tstrtEnd;
+									DBText textStart;
+									DBText textEnd;
 
 									// Exact matches only catch perfectly axis-aligned lines; any
 									// tiny deviation falls to the default branch, which still
@@ -326,23 +326,23 @@ namespace GridLine
 									// Text uses centre/middle justification, so AlignmentPoint
 									// places it at the circle centre; Rotation 0 keeps labels
 									// upright whatever the line angle.
-									tstrtStart = new DBText();
-									tstrtStart.TextString = gridLabel;
-									tstrtStart.TextStyleId = db.Textstyle;
-									tstrtStart.Height = lblTextHigh;
-									tstrtStart.HorizontalMode = TextHorizontalMode.TextCenter;
-									tstrtStart.VerticalMode = TextVerticalMode.TextVerticalMid;
-									tstrtStart.Rotation = 0;
-									tstrtStart.AlignmentPoint = tPointStart;
+									textStart = new DBText();
+									textStart.TextString = gridLabel;
+									textStart.TextStyleId = db.Textstyle;
+									textStart.Height = lblTextHigh;
+									textStart.HorizontalMode = TextHorizontalMode.TextCenter;
+									textStart.VerticalMode = TextVerticalMode.TextVerticalMid;
+									textStart.Rotation = 0;
+									textStart.AlignmentPoint = tPointStart;
 
-									tstrtEnd = new DBText();
-									tstrtEnd.TextString = gridLabel;
-									tstrtEnd.TextStyleId = db.Textstyle;
-									tstrtEnd.Height = lblTextHigh;
-									tstrtEnd.HorizontalMode = TextHorizontalMode.TextCenter;
-									tstrtEnd.VerticalMode = TextVerticalMode.TextVerticalMid;
-									tstrtEnd.Rotation = 0;
-									tstrtEnd.AlignmentPoint = tPointEnd;
+									textEnd = new DBText();
+									textEnd.TextString = gridLabel;
+									textEnd.TextStyleId = db.Textstyle;
+									textEnd.Height = lblTextHigh;
+									textEnd.HorizontalMode = TextHorizontalMode.TextCenter;
+									textEnd.VerticalMode = TextVerticalMode.TextVerticalMid;
+									textEnd.Rotation = 0;
+									textEnd.AlignmentPoint = tPointEnd;
 
 									// Both circles and texts are always built, but only the chosen
 									// ends are appended; unappended ones are disposed.
@@ -351,22 +351,22 @@ namespace GridLine
 										modelSpace.AppendEntity(circleStart);
 										tr.AddNewlyCreatedDBObject(circleStart, true);
 
-										modelSpace.AppendEntity(tstrtStart);
-										tr.AddNewlyCreatedDBObject(tstrtStart, true);
+										modelSpace.AppendEntity(textStart);
+										tr.AddNewlyCreatedDBObject(textStart, true);
 
 										circleEnd.Dispose();
-										tstrtEnd.Dispose();
+										textEnd.Dispose();
 									}
 									else if (addLabelTo == "End")
 									{
 										modelSpace.AppendEntity(circleEnd);
 										tr.AddNewlyCreatedDBObject(circleEnd, true);
 
-										modelSpace.AppendEntity(tstrtEnd);
-										tr.AddNewlyCreatedDBObject(tstrtEnd, true);
+										modelSpace.AppendEntity(textEnd);
+										tr.AddNewlyCreatedDBObject(textEnd, true);
 
 										circleStart.Dispose();
-										tstrtStart.Dispose();
+										textStart.Dispose();
 									}
 									else
 									{
@@ -375,10 +375,10 @@ namespace GridLine
 										tr.AddNewlyCreatedDBObject(circleStart, true);
 										tr.AddNewlyCreatedDBObject(circleEnd, true);
 
-										modelSpace.AppendEntity(tstrtStart);
-										modelSpace.AppendEntity(tstrtEnd);
-										tr.AddNewlyCreatedDBObject(tstrtStart, true);
-										tr.AddNewlyCreatedDBObject(tstrtEnd, true);
+										modelSpace.AppendEntity(textStart);
+										modelSpace.AppendEntity(textEnd);
+										tr.AddNewlyCreatedDBObject(textStart, true);
+										tr.AddNewlyCreatedDBObject(textEnd, true);
 									}
 
 									tr.Commit();
