@@ -297,7 +297,7 @@ namespace AutoCAD2015
     private Point3d _currPoint = Point3d.Origin;
     private Curve _baseCurve;
     private bool? _currDirection;
-    private ObjectId? _id;
+    private ObjectId? _layerId;
 
     private readonly List<DBObjectCollection> _offsetDbObjectCollection = new List<DBObjectCollection>();
 
@@ -316,7 +316,7 @@ namespace AutoCAD2015
         case "Use Source Layer":
           break;
         case "Use Current Layer":
-          _id = db.Clayer;
+          _layerId = db.Clayer;
           break;
         default:
           using (Transaction tr = db.TransactionManager.StartTransaction())
@@ -324,7 +324,7 @@ namespace AutoCAD2015
              LayerTable layerTable = tr.GetObject(db.LayerTableId, OpenMode.ForRead) as LayerTable;
             if (layerTable != null && layerTable.Has(offsetLayer))
             {
-             _id = layerTable[offsetLayer];
+             _layerId = layerTable[offsetLayer];
             }
           }
           break;
@@ -361,9 +361,9 @@ namespace AutoCAD2015
                 {
                   foreach (Entity ent in offsetDbObjectCollectionList)
                   {
-                    if (_id != null)
+                    if (_layerId != null)
                     {
-                      ent.SetLayerId(_id.Value, true);
+                      ent.SetLayerId(_layerId.Value, true);
                     }
                     currSpace.AppendEntity(ent);
                     tr.AddNewlyCreatedDBObject(ent, true);
@@ -453,7 +453,7 @@ namespace AutoCAD2015
         {
           // Layer is set without subentity propagation here because these entities are
           // preview-only and not yet in the database.
-          if (_id != null) ent.SetLayerId(_id.Value, false);
+          if (_layerId != null) ent.SetLayerId(_layerId.Value, false);
           draw.Geometry.Draw(ent);
         }
       }
