@@ -247,9 +247,9 @@ namespace AutoCAD2015
               }
 
               // Appends offset curves to drawing
-              foreach (DBObjectCollection offsetDbObjectCollectionList in offsetDbObjectCollection)
+              foreach (DBObjectCollection offsetCurves in offsetDbObjectCollection)
               {
-                foreach (Entity ent in offsetDbObjectCollectionList)
+                foreach (Entity ent in offsetCurves)
                 {
                   if (layerId != null)
                   {
@@ -357,9 +357,9 @@ namespace AutoCAD2015
                 }
 
                 // Appends offset curves to drawing
-                foreach (DBObjectCollection offsetDbObjectCollectionList in _offsetDbObjectCollection)
+                foreach (DBObjectCollection offsetCurves in _offsetDbObjectCollection)
                 {
-                  foreach (Entity ent in offsetDbObjectCollectionList)
+                  foreach (Entity ent in offsetCurves)
                   {
                     if (_layerId != null)
                     {
@@ -447,9 +447,9 @@ namespace AutoCAD2015
         } catch (System.Exception){   }
       }
 
-      foreach (DBObjectCollection offsetDbObjectCollectionList in _offsetDbObjectCollection)
+      foreach (DBObjectCollection offsetCurves in _offsetDbObjectCollection)
       {
-        foreach (Entity ent in offsetDbObjectCollectionList)
+        foreach (Entity ent in offsetCurves)
         {
           // Layer is set without subentity propagation here because these entities are
           // preview-only and not yet in the database.
