@@ -79,8 +79,7 @@ Public Class acParametrics
             Dim endPtSubent As FullSubentityPath = New FullSubentityPath(New ObjectId() {curve1.ObjectId}, endVertexId)
 
             Dim conGrpID As ObjectId = Me.GetConstraintGroup(True, trans2)
-            ' Mode 1 is OpenMode.ForWrite, because constraints are added to the group.
-            Using conGrp As Assoc2dConstraintGroup = trans2.GetObject(conGrpID, 1, False)
+            Using conGrp As Assoc2dConstraintGroup = trans2.GetObject(conGrpID, OpenMode.ForWrite, False)
                 Try
                     Dim cstGeom As ConstrainedGeometry = Me.AddConstrainedGeometry(conGrp, subEntPath2)
                 Catch ex As Autodesk.AutoCAD.Runtime.Exception
@@ -119,7 +118,7 @@ Public Class acParametrics
 
             ' Add the entities to the constraint group
             Dim conGrpID As ObjectId = Me.GetConstraintGroup(True, trans2)
-            Using conGrp As Assoc2dConstraintGroup = trans2.GetObject(conGrpID, 1, False)
+            Using conGrp As Assoc2dConstraintGroup = trans2.GetObject(conGrpID, OpenMode.ForWrite, False)
                 Try
                     Dim cstGeom As ConstrainedGeometry = Me.AddConstrainedGeometry(conGrp, subEntEdgePath1)
                 Catch ex As Autodesk.AutoCAD.Runtime.Exception
@@ -160,7 +159,7 @@ Public Class acParametrics
 
             ' Add the entities to the constraint group
             Dim conGrpID As ObjectId = Me.GetConstraintGroup(True, trans2)
-            Using conGrp As Assoc2dConstraintGroup = trans2.GetObject(conGrpID, 1, False)
+            Using conGrp As Assoc2dConstraintGroup = trans2.GetObject(conGrpID, OpenMode.ForWrite, False)
                 Try
                     Dim cstGeom As ConstrainedGeometry = Me.AddConstrainedGeometry(conGrp, subEntEdgePath1)
                 Catch ex As Autodesk.AutoCAD.Runtime.Exception
@@ -195,7 +194,7 @@ Public Class acParametrics
             Me.CreateSubEntityPath(curve, curvePnt, subEntEdgePath, subEntKeyPntPath, trans2)
             Dim conGrpID As ObjectId = Me.GetConstraintGroup(True, trans2)
 
-            Using conGrp As Assoc2dConstraintGroup = trans2.GetObject(conGrpID, 1, False)
+            Using conGrp As Assoc2dConstraintGroup = trans2.GetObject(conGrpID, OpenMode.ForWrite, False)
 
                 Try
                     Dim cstGeom As ConstrainedGeometry = Me.AddConstrainedGeometry(conGrp, subEntEdgePath)
@@ -239,7 +238,7 @@ Public Class acParametrics
             subEntKeyPntPath2 = New FullSubentityPath(New ObjectId() {curve.ObjectId}, endVertexId)
 
             Dim conGrpID As ObjectId = Me.GetConstraintGroup(True, trans2)
-            Using conGrp As Assoc2dConstraintGroup = trans2.GetObject(conGrpID, 1, False)
+            Using conGrp As Assoc2dConstraintGroup = trans2.GetObject(conGrpID, OpenMode.ForWrite, False)
                 Dim cstGeom As ConstrainedGeometry
                 Try
                     cstGeom = Me.AddConstrainedGeometry(conGrp, subEntEdgePath)
@@ -271,7 +270,7 @@ Public Class acParametrics
             Dim constraint As GeometricalConstraint = Nothing
             Dim conGrpID As ObjectId = Me.GetConstraintGroup(True, trans2)
 
-            Using conGrp As Assoc2dConstraintGroup = trans2.GetObject(conGrpID, 1, False)
+            Using conGrp As Assoc2dConstraintGroup = trans2.GetObject(conGrpID, OpenMode.ForWrite, False)
                 Dim cstGeom As ConstrainedGeometry
                 Try
                     cstGeom = Me.AddConstrainedGeometry(conGrp, subEntEdgePath)
@@ -301,7 +300,7 @@ Public Class acParametrics
             Dim conGrpID As ObjectId = Me.GetConstraintGroup(True, trans2)
 
             Dim cstGeom As ConstrainedGeometry = Nothing
-            Using conGrp As Assoc2dConstraintGroup = trans2.GetObject(conGrpID, 1, False)
+            Using conGrp As Assoc2dConstraintGroup = trans2.GetObject(conGrpID, OpenMode.ForWrite, False)
                 ' If the add throws, cstGeom stays Nothing, and that Nothing is what
                 ' AddRadiusDiameterConstraint receives.
                 Try
@@ -346,7 +345,7 @@ Public Class acParametrics
             Dim subEntEdgePath2 As FullSubentityPath = CreateSubEntityPath(point2, SubentityType.Vertex)
 
             Dim conGrpID As ObjectId = Me.GetConstraintGroup(True, trans2)
-            Using conGrp As Assoc2dConstraintGroup = trans2.GetObject(conGrpID, 1, False)
+            Using conGrp As Assoc2dConstraintGroup = trans2.GetObject(conGrpID, OpenMode.ForWrite, False)
 
                 Try
                     Dim cstGeom As ConstrainedGeometry = Me.AddConstrainedGeometry(conGrp, subEntEdgePath1)
@@ -379,7 +378,7 @@ Public Class acParametrics
             Dim subEntEdgePath As FullSubentityPath = CreateSubEntityPath(curve, SubentityType.Edge)
 
             Dim conGrpID As ObjectId = Me.GetConstraintGroup(True, trans2)
-            Using conGrp As Assoc2dConstraintGroup = trans2.GetObject(conGrpID, 1, False)
+            Using conGrp As Assoc2dConstraintGroup = trans2.GetObject(conGrpID, OpenMode.ForWrite, False)
 
                 Try
                     Dim cstGeom As ConstrainedGeometry = Me.AddConstrainedGeometry(conGrp, subEntEdgePath)
@@ -425,7 +424,7 @@ Public Class acParametrics
             subEntKeyPntPath2 = New FullSubentityPath(New ObjectId() {curve.ObjectId}, endVertexId)
 
             Dim conGrpID As ObjectId = Me.GetConstraintGroup(True, trans2)
-            Using conGrp As Assoc2dConstraintGroup = trans2.GetObject(conGrpID, 1, False)
+            Using conGrp As Assoc2dConstraintGroup = trans2.GetObject(conGrpID, OpenMode.ForWrite, False)
                 Dim cstGeom As ConstrainedGeometry
                 Try
                     cstGeom = Me.AddConstrainedGeometry(conGrp, subEntEdgePath)
@@ -454,7 +453,7 @@ Public Class acParametrics
             Me.CreateSubEntityPath(curve2, subEntEdgePath2, trans2)
 
             Dim conGrpID As ObjectId = Me.GetConstraintGroup(True, trans2)
-            Using conGrp As Assoc2dConstraintGroup = trans2.GetObject(conGrpID, 1, False)
+            Using conGrp As Assoc2dConstraintGroup = trans2.GetObject(conGrpID, OpenMode.ForWrite, False)
                 Try
                     Dim cstGeom As ConstrainedGeometry = Me.AddConstrainedGeometry(conGrp, subEntEdgePath)
                 Catch ex As Autodesk.AutoCAD.Runtime.Exception
@@ -488,7 +487,7 @@ Public Class acParametrics
             Me.CreateSubEntityPath(curve2, subEntEdgePath2, trans2)
 
             Dim conGrpID As ObjectId = Me.GetConstraintGroup(True, trans2)
-            Using conGrp As Assoc2dConstraintGroup = trans2.GetObject(conGrpID, 1, False)
+            Using conGrp As Assoc2dConstraintGroup = trans2.GetObject(conGrpID, OpenMode.ForWrite, False)
                 ' These two calls have no Try. A failure here leaves the method before Commit, and
                 ' the uncommitted trans2 is rolled back on dispose.
                 Dim cstGeom As ConstrainedGeometry = Me.AddConstrainedGeometry(conGrp, subEntEdgePath)
@@ -518,7 +517,7 @@ Public Class acParametrics
             Me.CreateSubEntityPath(curve2, subEntEdgePath2, trans2)
 
             Dim conGrpID As ObjectId = Me.GetConstraintGroup(True, trans2)
-            Using conGrp As Assoc2dConstraintGroup = trans2.GetObject(conGrpID, 1, False)
+            Using conGrp As Assoc2dConstraintGroup = trans2.GetObject(conGrpID, OpenMode.ForWrite, False)
                 Try
                     Dim cstGeom As ConstrainedGeometry = Me.AddConstrainedGeometry(conGrp, subEntEdgePath)
                 Catch ex As Autodesk.AutoCAD.Runtime.Exception
@@ -551,7 +550,7 @@ Public Class acParametrics
             Me.CreateSubEntityPath(curve2, subEntEdgePath2, trans2)
 
             Dim conGrpID As ObjectId = Me.GetConstraintGroup(True, trans2)
-            Using conGrp As Assoc2dConstraintGroup = trans2.GetObject(conGrpID, 1, False)
+            Using conGrp As Assoc2dConstraintGroup = trans2.GetObject(conGrpID, OpenMode.ForWrite, False)
                 Try
                     Dim cstGeom As ConstrainedGeometry = Me.AddConstrainedGeometry(conGrp, subEntEdgePath)
                 Catch ex As Autodesk.AutoCAD.Runtime.Exception
@@ -584,7 +583,7 @@ Public Class acParametrics
             Me.CreateSubEntityPath(curve2, subEntEdgePath2, trans2)
 
             Dim conGrpID As ObjectId = Me.GetConstraintGroup(True, trans2)
-            Using conGrp As Assoc2dConstraintGroup = trans2.GetObject(conGrpID, 1, False)
+            Using conGrp As Assoc2dConstraintGroup = trans2.GetObject(conGrpID, OpenMode.ForWrite, False)
                 Try
                     Dim cstGeom As ConstrainedGeometry = Me.AddConstrainedGeometry(conGrp, subEntEdgePath)
                 Catch ex As Autodesk.AutoCAD.Runtime.Exception
@@ -617,7 +616,7 @@ Public Class acParametrics
             Me.CreateSubEntityPath(curve2, subEntEdgePath2, trans2)
 
             Dim conGrpID As ObjectId = Me.GetConstraintGroup(True, trans2)
-            Using conGrp As Assoc2dConstraintGroup = trans2.GetObject(conGrpID, 1, False)
+            Using conGrp As Assoc2dConstraintGroup = trans2.GetObject(conGrpID, OpenMode.ForWrite, False)
                 Try
                     Dim cstGeom As ConstrainedGeometry = Me.AddConstrainedGeometry(conGrp, subEntEdgePath)
                 Catch ex As Autodesk.AutoCAD.Runtime.Exception
@@ -695,7 +694,7 @@ Public Class acParametrics
             Dim conGrpID As ObjectId = Me.GetConstraintGroup(True, trans2)
 
             Dim ptOnSplineId As ConstrainedCurve = Nothing
-            Using conGrp As Assoc2dConstraintGroup = trans2.GetObject(conGrpID, 1, False)
+            Using conGrp As Assoc2dConstraintGroup = trans2.GetObject(conGrpID, OpenMode.ForWrite, False)
 
 
                 Dim cstGeom As ConstrainedGeometry = Nothing
@@ -737,7 +736,7 @@ Public Class acParametrics
             Me.CreateSubEntityPath(line, subEntEdgePath3, trans2)
 
             Dim conGrpID As ObjectId = Me.GetConstraintGroup(True, trans2)
-            Using conGrp As Assoc2dConstraintGroup = trans2.GetObject(conGrpID, 1, False)
+            Using conGrp As Assoc2dConstraintGroup = trans2.GetObject(conGrpID, OpenMode.ForWrite, False)
                 Dim cstGeom As ConstrainedGeometry
                 Try
                     cstGeom = Me.AddConstrainedGeometry(conGrp, subEntEdgePath)
@@ -776,7 +775,7 @@ Public Class acParametrics
             Me.CreateSubEntityPath(curve2, subEntEdgePath2, trans)
 
             Dim conGrpID As ObjectId = Me.GetConstraintGroup(True, trans2)
-            Using conGrp As Assoc2dConstraintGroup = trans2.GetObject(conGrpID, 1, False)
+            Using conGrp As Assoc2dConstraintGroup = trans2.GetObject(conGrpID, OpenMode.ForWrite, False)
                 Try
                     Dim cstGeom As ConstrainedGeometry = Me.AddConstrainedGeometry(conGrp, subEntEdgePath)
                 Catch ex As Autodesk.AutoCAD.Runtime.Exception
@@ -810,7 +809,7 @@ Public Class acParametrics
             Me.CreateSubEntityPath(curve2, subEntEdgePath2, trans)
 
             Dim conGrpID As ObjectId = Me.GetConstraintGroup(True, trans2)
-            Using conGrp As Assoc2dConstraintGroup = trans2.GetObject(conGrpID, 1, False)
+            Using conGrp As Assoc2dConstraintGroup = trans2.GetObject(conGrpID, OpenMode.ForWrite, False)
                 Try
                     Dim cstGeom As ConstrainedGeometry = Me.AddConstrainedGeometry(conGrp, subEntEdgePath)
                 Catch ex As Autodesk.AutoCAD.Runtime.Exception
@@ -864,7 +863,7 @@ Public Class acParametrics
             Me.CreateSubEntityPath(curve2, curvePnt2, subEntEdgePath2, subEntKeyPntPath2, trans2)
             Dim cstGeom1 As ConstrainedGeometry = Nothing
             Dim cstGeom2 As ConstrainedGeometry = Nothing
-            Using conGrp As Assoc2dConstraintGroup = trans2.GetObject(ConGrpID, 1, False)
+            Using conGrp As Assoc2dConstraintGroup = trans2.GetObject(ConGrpID, OpenMode.ForWrite, False)
 
                 ' Key-point paths, not edges, go into the group here. With no Try, any failure
                 ' ends the method before trans2 commits.
@@ -911,7 +910,7 @@ Public Class acParametrics
             Me.CreateSubEntityPath(curve2, curvePnt2, subEntEdgePath2, subEntKeyPntPath2, trans2)
             Dim cstGeom1 As ConstrainedGeometry = Nothing
             Dim cstGeom2 As ConstrainedGeometry = Nothing
-            Using conGrp As Assoc2dConstraintGroup = trans2.GetObject(ConGrpID, 1, False)
+            Using conGrp As Assoc2dConstraintGroup = trans2.GetObject(ConGrpID, OpenMode.ForWrite, False)
 
                 cstGeom1 = Me.AddConstrainedGeometry(conGrp, subEntKeyPntPath1)
                 cstGeom2 = Me.AddConstrainedGeometry(conGrp, subEntKeyPntPath2)
@@ -957,7 +956,7 @@ Public Class acParametrics
             Me.CreateSubEntityPath(curve2, curvePnt2, subEntEdgePath2, subEntKeyPntPath2, trans2)
             Dim cstGeom1 As ConstrainedGeometry = Nothing
             Dim cstGeom2 As ConstrainedGeometry = Nothing
-            Using conGrp As Assoc2dConstraintGroup = trans2.GetObject(ConGrpID, 1, False)
+            Using conGrp As Assoc2dConstraintGroup = trans2.GetObject(ConGrpID, OpenMode.ForWrite, False)
 
                 cstGeom1 = Me.AddConstrainedGeometry(conGrp, subEntKeyPntPath1)
                 cstGeom2 = Me.AddConstrainedGeometry(conGrp, subEntKeyPntPath2)
@@ -1041,7 +1040,7 @@ Public Class acParametrics
             Dim conGrpID As ObjectId = Me.GetConstraintGroup(True, trans2)
 
             Dim cstGeom As ConstrainedGeometry = Nothing
-            Using conGrp As Assoc2dConstraintGroup = trans2.GetObject(conGrpID, 1, False)
+            Using conGrp As Assoc2dConstraintGroup = trans2.GetObject(conGrpID, OpenMode.ForWrite, False)
                 Dim subEntEdgePath As FullSubentityPath
                 Me.CreateSubEntityPath(roundedCurve, subEntEdgePath, trans2)
                 Try
@@ -1056,9 +1055,9 @@ Public Class acParametrics
                 ' outlive this call.
                 AssocDimDependencyBodyBase.SetEraseDimensionIfDependencyIsErased(bOldValue)
                 Dim assocDimDep2 As AssocDimDependencyBody =
-                 trans2.GetObject(dependencyId2, 1)
+                 trans2.GetObject(dependencyId2, OpenMode.ForWrite)
                 Dim assocValueDep2 As AssocValueDependency =
-                    trans2.GetObject(assocValueDepID2, 1)
+                    trans2.GetObject(assocValueDepID2, OpenMode.ForWrite)
             End Using
             trans2.Commit()
         End Using
@@ -1101,7 +1100,7 @@ Public Class acParametrics
             Dim conGrpID As ObjectId = Me.GetConstraintGroup(True, trans2)
 
             Dim cstGeom As ConstrainedGeometry = Nothing
-            Using conGrp As Assoc2dConstraintGroup = trans2.GetObject(conGrpID, 1, False)
+            Using conGrp As Assoc2dConstraintGroup = trans2.GetObject(conGrpID, OpenMode.ForWrite, False)
                 Dim subEntEdgePath As FullSubentityPath
                 CreateSubEntityPath(roundedCurve, subEntEdgePath, trans2)
                 Try
@@ -1113,7 +1112,7 @@ Public Class acParametrics
 
                 AssocDimDependencyBodyBase.SetEraseDimensionIfDependencyIsErased(bOldValue)
                 Dim assocDimDep2 As AssocDimDependencyBody =
-                    trans.GetObject(dependencyId2, 1)
+                    trans.GetObject(dependencyId2, OpenMode.ForWrite)
             End Using
             trans2.Commit()
         End Using
@@ -1143,7 +1142,7 @@ Public Class acParametrics
             Dim conGrpID As ObjectId = Me.GetConstraintGroup(True, trans2)
 
             Dim cstGeom As ConstrainedGeometry = Nothing
-            Using conGrp As Assoc2dConstraintGroup = trans2.GetObject(conGrpID, 1, False)
+            Using conGrp As Assoc2dConstraintGroup = trans2.GetObject(conGrpID, OpenMode.ForWrite, False)
 
                 Try
                     cstGeom = Me.AddConstrainedGeometry(conGrp, subEntEdgePath)
@@ -1199,7 +1198,7 @@ Public Class acParametrics
             Dim conGrpID As ObjectId = Me.GetConstraintGroup(True, trans2)
 
             Dim cstGeom As ConstrainedGeometry = Nothing
-            Using conGrp As Assoc2dConstraintGroup = trans2.GetObject(conGrpID, 1, False)
+            Using conGrp As Assoc2dConstraintGroup = trans2.GetObject(conGrpID, OpenMode.ForWrite, False)
 
                 Try
                     cstGeom = Me.AddConstrainedGeometry(conGrp, subEntEdgePath)
@@ -1256,7 +1255,7 @@ Public Class acParametrics
 
             Dim cstGeom1 As ConstrainedGeometry = Nothing
             Dim cstGeom2 As ConstrainedGeometry = Nothing
-            Using conGrp As Assoc2dConstraintGroup = trans2.GetObject(conGrpID, 1, False)
+            Using conGrp As Assoc2dConstraintGroup = trans2.GetObject(conGrpID, OpenMode.ForWrite, False)
 
                 Try
                     cstGeom1 = Me.AddConstrainedGeometry(conGrp, subEntEdgePath)
@@ -1316,7 +1315,7 @@ Public Class acParametrics
 
             Dim cstGeom1 As ConstrainedGeometry = Nothing
             Dim cstGeom2 As ConstrainedGeometry = Nothing
-            Using conGrp As Assoc2dConstraintGroup = trans2.GetObject(conGrpID, 1, False)
+            Using conGrp As Assoc2dConstraintGroup = trans2.GetObject(conGrpID, OpenMode.ForWrite, False)
 
                 Try
                     cstGeom1 = Me.AddConstrainedGeometry(conGrp, subEntEdgePath)
@@ -1370,7 +1369,7 @@ Public Class acParametrics
             Me.CreateSubEntityPath(curve2, curvePnt2, subEntEdgePath2, subEntKeyPntPath2, trans2)
             Dim cstGeom1 As ConstrainedGeometry = Nothing
             Dim cstGeom2 As ConstrainedGeometry = Nothing
-            Using conGrp As Assoc2dConstraintGroup = trans2.GetObject(ConGrpID, 1, False)
+            Using conGrp As Assoc2dConstraintGroup = trans2.GetObject(ConGrpID, OpenMode.ForWrite, False)
 
                 cstGeom1 = Me.AddConstrainedGeometry(conGrp, subEntKeyPntPath1)
                 cstGeom2 = Me.AddConstrainedGeometry(conGrp, subEntKeyPntPath2)
