@@ -40,7 +40,7 @@ Public Class acParametrics
                 ' If adding the geometry throws, the Runtime.Exception is swallowed and the
                 ' constraint below is still attempted with the paths alone.
                 Try
-                    Dim cstGeom As ConstrainedGeometry = Me.AddConstrainedGeometry(conGrp, subEntEdgePath2)
+                    Me.AddConstrainedGeometry(conGrp, subEntEdgePath2)
                 Catch ex As Autodesk.AutoCAD.Runtime.Exception
                 End Try
                 Dim cstGeomArr(1) As FullSubentityPath
@@ -81,7 +81,7 @@ Public Class acParametrics
             Dim conGrpID As ObjectId = Me.GetConstraintGroup(True, trans2)
             Using conGrp As Assoc2dConstraintGroup = trans2.GetObject(conGrpID, OpenMode.ForWrite, False)
                 Try
-                    Dim cstGeom As ConstrainedGeometry = Me.AddConstrainedGeometry(conGrp, subEntPath2)
+                    Me.AddConstrainedGeometry(conGrp, subEntPath2)
                 Catch ex As Autodesk.AutoCAD.Runtime.Exception
                 End Try
                 Dim cstGeomArr(1) As FullSubentityPath
@@ -120,11 +120,11 @@ Public Class acParametrics
             Dim conGrpID As ObjectId = Me.GetConstraintGroup(True, trans2)
             Using conGrp As Assoc2dConstraintGroup = trans2.GetObject(conGrpID, OpenMode.ForWrite, False)
                 Try
-                    Dim cstGeom As ConstrainedGeometry = Me.AddConstrainedGeometry(conGrp, subEntEdgePath1)
+                    Me.AddConstrainedGeometry(conGrp, subEntEdgePath1)
                 Catch ex As Autodesk.AutoCAD.Runtime.Exception
                 End Try
                 Try
-                    Dim cstGeom2 As ConstrainedGeometry = Me.AddConstrainedGeometry(conGrp, subEntEdgePath2)
+                    Me.AddConstrainedGeometry(conGrp, subEntEdgePath2)
                 Catch ex As Autodesk.AutoCAD.Runtime.Exception
                 End Try
                 ReDim arrCstGeom(1)
@@ -161,11 +161,11 @@ Public Class acParametrics
             Dim conGrpID As ObjectId = Me.GetConstraintGroup(True, trans2)
             Using conGrp As Assoc2dConstraintGroup = trans2.GetObject(conGrpID, OpenMode.ForWrite, False)
                 Try
-                    Dim cstGeom As ConstrainedGeometry = Me.AddConstrainedGeometry(conGrp, subEntEdgePath1)
+                    Me.AddConstrainedGeometry(conGrp, subEntEdgePath1)
                 Catch ex As Autodesk.AutoCAD.Runtime.Exception
                 End Try
                 Try
-                    Dim cstGeom2 As ConstrainedGeometry = Me.AddConstrainedGeometry(conGrp, subEntEdgePath2)
+                    Me.AddConstrainedGeometry(conGrp, subEntEdgePath2)
                 Catch ex As Autodesk.AutoCAD.Runtime.Exception
                 End Try
                 ReDim arrCstGeom(1)
@@ -197,7 +197,7 @@ Public Class acParametrics
             Using conGrp As Assoc2dConstraintGroup = trans2.GetObject(conGrpID, OpenMode.ForWrite, False)
 
                 Try
-                    Dim cstGeom As ConstrainedGeometry = Me.AddConstrainedGeometry(conGrp, subEntEdgePath)
+                    Me.AddConstrainedGeometry(conGrp, subEntEdgePath)
                 Catch ex As Autodesk.AutoCAD.Runtime.Exception
                 End Try
                 ReDim arrCstGeom(0)
@@ -239,9 +239,8 @@ Public Class acParametrics
 
             Dim conGrpID As ObjectId = Me.GetConstraintGroup(True, trans2)
             Using conGrp As Assoc2dConstraintGroup = trans2.GetObject(conGrpID, OpenMode.ForWrite, False)
-                Dim cstGeom As ConstrainedGeometry
                 Try
-                    cstGeom = Me.AddConstrainedGeometry(conGrp, subEntEdgePath)
+                    Me.AddConstrainedGeometry(conGrp, subEntEdgePath)
                 Catch ex As Autodesk.AutoCAD.Runtime.Exception
                 End Try
 
@@ -271,9 +270,8 @@ Public Class acParametrics
             Dim conGrpID As ObjectId = Me.GetConstraintGroup(True, trans2)
 
             Using conGrp As Assoc2dConstraintGroup = trans2.GetObject(conGrpID, OpenMode.ForWrite, False)
-                Dim cstGeom As ConstrainedGeometry
                 Try
-                    cstGeom = Me.AddConstrainedGeometry(conGrp, subEntEdgePath)
+                    Me.AddConstrainedGeometry(conGrp, subEntEdgePath)
                 Catch ex As Autodesk.AutoCAD.Runtime.Exception
                 End Try
                 ReDim arrCstGeom(0)
@@ -348,11 +346,11 @@ Public Class acParametrics
             Using conGrp As Assoc2dConstraintGroup = trans2.GetObject(conGrpID, OpenMode.ForWrite, False)
 
                 Try
-                    Dim cstGeom As ConstrainedGeometry = Me.AddConstrainedGeometry(conGrp, subEntEdgePath1)
+                    Me.AddConstrainedGeometry(conGrp, subEntEdgePath1)
                 Catch ex As Autodesk.AutoCAD.Runtime.Exception
                 End Try
                 Try
-                    Dim cstGeom2 As ConstrainedGeometry = Me.AddConstrainedGeometry(conGrp, subEntEdgePath2)
+                    Me.AddConstrainedGeometry(conGrp, subEntEdgePath2)
                 Catch ex As Autodesk.AutoCAD.Runtime.Exception
                 End Try
 
@@ -381,7 +379,7 @@ Public Class acParametrics
             Using conGrp As Assoc2dConstraintGroup = trans2.GetObject(conGrpID, OpenMode.ForWrite, False)
 
                 Try
-                    Dim cstGeom As ConstrainedGeometry = Me.AddConstrainedGeometry(conGrp, subEntEdgePath)
+                    Me.AddConstrainedGeometry(conGrp, subEntEdgePath)
                 Catch ex As Autodesk.AutoCAD.Runtime.Exception
                 End Try
 
@@ -425,9 +423,8 @@ Public Class acParametrics
 
             Dim conGrpID As ObjectId = Me.GetConstraintGroup(True, trans2)
             Using conGrp As Assoc2dConstraintGroup = trans2.GetObject(conGrpID, OpenMode.ForWrite, False)
-                Dim cstGeom As ConstrainedGeometry
                 Try
-                    cstGeom = Me.AddConstrainedGeometry(conGrp, subEntEdgePath)
+                    Me.AddConstrainedGeometry(conGrp, subEntEdgePath)
                 Catch ex As Autodesk.AutoCAD.Runtime.Exception
                 End Try
 
@@ -455,11 +452,11 @@ Public Class acParametrics
             Dim conGrpID As ObjectId = Me.GetConstraintGroup(True, trans2)
             Using conGrp As Assoc2dConstraintGroup = trans2.GetObject(conGrpID, OpenMode.ForWrite, False)
                 Try
-                    Dim cstGeom As ConstrainedGeometry = Me.AddConstrainedGeometry(conGrp, subEntEdgePath)
+                    Me.AddConstrainedGeometry(conGrp, subEntEdgePath)
                 Catch ex As Autodesk.AutoCAD.Runtime.Exception
                 End Try
                 Try
-                    Dim cstGeom2 As ConstrainedGeometry = Me.AddConstrainedGeometry(conGrp, subEntEdgePath2)
+                    Me.AddConstrainedGeometry(conGrp, subEntEdgePath2)
                 Catch ex As Autodesk.AutoCAD.Runtime.Exception
                 End Try
 
@@ -490,8 +487,8 @@ Public Class acParametrics
             Using conGrp As Assoc2dConstraintGroup = trans2.GetObject(conGrpID, OpenMode.ForWrite, False)
                 ' These two calls have no Try. A failure here leaves the method before Commit, and
                 ' the uncommitted trans2 is rolled back on dispose.
-                Dim cstGeom As ConstrainedGeometry = Me.AddConstrainedGeometry(conGrp, subEntEdgePath)
-                Dim cstGeom2 As ConstrainedGeometry = Me.AddConstrainedGeometry(conGrp, subEntEdgePath2)
+                Me.AddConstrainedGeometry(conGrp, subEntEdgePath)
+                Me.AddConstrainedGeometry(conGrp, subEntEdgePath2)
 
                 Dim arrCstGeom() As FullSubentityPath
 
@@ -519,11 +516,11 @@ Public Class acParametrics
             Dim conGrpID As ObjectId = Me.GetConstraintGroup(True, trans2)
             Using conGrp As Assoc2dConstraintGroup = trans2.GetObject(conGrpID, OpenMode.ForWrite, False)
                 Try
-                    Dim cstGeom As ConstrainedGeometry = Me.AddConstrainedGeometry(conGrp, subEntEdgePath)
+                    Me.AddConstrainedGeometry(conGrp, subEntEdgePath)
                 Catch ex As Autodesk.AutoCAD.Runtime.Exception
                 End Try
                 Try
-                    Dim cstGeom2 As ConstrainedGeometry = Me.AddConstrainedGeometry(conGrp, subEntEdgePath2)
+                    Me.AddConstrainedGeometry(conGrp, subEntEdgePath2)
                 Catch ex As Autodesk.AutoCAD.Runtime.Exception
                 End Try
 
@@ -552,11 +549,11 @@ Public Class acParametrics
             Dim conGrpID As ObjectId = Me.GetConstraintGroup(True, trans2)
             Using conGrp As Assoc2dConstraintGroup = trans2.GetObject(conGrpID, OpenMode.ForWrite, False)
                 Try
-                    Dim cstGeom As ConstrainedGeometry = Me.AddConstrainedGeometry(conGrp, subEntEdgePath)
+                    Me.AddConstrainedGeometry(conGrp, subEntEdgePath)
                 Catch ex As Autodesk.AutoCAD.Runtime.Exception
                 End Try
                 Try
-                    Dim cstGeom2 As ConstrainedGeometry = Me.AddConstrainedGeometry(conGrp, subEntEdgePath2)
+                    Me.AddConstrainedGeometry(conGrp, subEntEdgePath2)
                 Catch ex As Autodesk.AutoCAD.Runtime.Exception
                 End Try
 
@@ -585,11 +582,11 @@ Public Class acParametrics
             Dim conGrpID As ObjectId = Me.GetConstraintGroup(True, trans2)
             Using conGrp As Assoc2dConstraintGroup = trans2.GetObject(conGrpID, OpenMode.ForWrite, False)
                 Try
-                    Dim cstGeom As ConstrainedGeometry = Me.AddConstrainedGeometry(conGrp, subEntEdgePath)
+                    Me.AddConstrainedGeometry(conGrp, subEntEdgePath)
                 Catch ex As Autodesk.AutoCAD.Runtime.Exception
                 End Try
                 Try
-                    Dim cstGeom2 As ConstrainedGeometry = Me.AddConstrainedGeometry(conGrp, subEntEdgePath2)
+                    Me.AddConstrainedGeometry(conGrp, subEntEdgePath2)
                 Catch ex As Autodesk.AutoCAD.Runtime.Exception
                 End Try
 
@@ -618,11 +615,11 @@ Public Class acParametrics
             Dim conGrpID As ObjectId = Me.GetConstraintGroup(True, trans2)
             Using conGrp As Assoc2dConstraintGroup = trans2.GetObject(conGrpID, OpenMode.ForWrite, False)
                 Try
-                    Dim cstGeom As ConstrainedGeometry = Me.AddConstrainedGeometry(conGrp, subEntEdgePath)
+                    Me.AddConstrainedGeometry(conGrp, subEntEdgePath)
                 Catch ex As Autodesk.AutoCAD.Runtime.Exception
                 End Try
                 Try
-                    Dim cstGeom2 As ConstrainedGeometry = Me.AddConstrainedGeometry(conGrp, subEntEdgePath2)
+                    Me.AddConstrainedGeometry(conGrp, subEntEdgePath2)
                 Catch ex As Autodesk.AutoCAD.Runtime.Exception
                 End Try
 
@@ -737,19 +734,16 @@ Public Class acParametrics
 
             Dim conGrpID As ObjectId = Me.GetConstraintGroup(True, trans2)
             Using conGrp As Assoc2dConstraintGroup = trans2.GetObject(conGrpID, OpenMode.ForWrite, False)
-                Dim cstGeom As ConstrainedGeometry
                 Try
-                    cstGeom = Me.AddConstrainedGeometry(conGrp, subEntEdgePath)
+                    Me.AddConstrainedGeometry(conGrp, subEntEdgePath)
                 Catch ex As Autodesk.AutoCAD.Runtime.Exception
                 End Try
-                Dim cstGeom2 As ConstrainedGeometry
                 Try
-                    cstGeom2 = Me.AddConstrainedGeometry(conGrp, subEntEdgePath2)
+                    Me.AddConstrainedGeometry(conGrp, subEntEdgePath2)
                 Catch ex As Autodesk.AutoCAD.Runtime.Exception
                 End Try
-                Dim cstGeom3 As ConstrainedGeometry
                 Try
-                    cstGeom3 = Me.AddConstrainedGeometry(conGrp, subEntEdgePath3)
+                    Me.AddConstrainedGeometry(conGrp, subEntEdgePath3)
                 Catch ex As Autodesk.AutoCAD.Runtime.Exception
                 End Try
 
@@ -777,11 +771,11 @@ Public Class acParametrics
             Dim conGrpID As ObjectId = Me.GetConstraintGroup(True, trans2)
             Using conGrp As Assoc2dConstraintGroup = trans2.GetObject(conGrpID, OpenMode.ForWrite, False)
                 Try
-                    Dim cstGeom As ConstrainedGeometry = Me.AddConstrainedGeometry(conGrp, subEntEdgePath)
+                    Me.AddConstrainedGeometry(conGrp, subEntEdgePath)
                 Catch ex As Autodesk.AutoCAD.Runtime.Exception
                 End Try
                 Try
-                    Dim cstGeom2 As ConstrainedGeometry = Me.AddConstrainedGeometry(conGrp, subEntEdgePath2)
+                    Me.AddConstrainedGeometry(conGrp, subEntEdgePath2)
                 Catch ex As Autodesk.AutoCAD.Runtime.Exception
                 End Try
 
@@ -811,11 +805,11 @@ Public Class acParametrics
             Dim conGrpID As ObjectId = Me.GetConstraintGroup(True, trans2)
             Using conGrp As Assoc2dConstraintGroup = trans2.GetObject(conGrpID, OpenMode.ForWrite, False)
                 Try
-                    Dim cstGeom As ConstrainedGeometry = Me.AddConstrainedGeometry(conGrp, subEntEdgePath)
+                    Me.AddConstrainedGeometry(conGrp, subEntEdgePath)
                 Catch ex As Autodesk.AutoCAD.Runtime.Exception
                 End Try
                 Try
-                    Dim cstGeom2 As ConstrainedGeometry = Me.AddConstrainedGeometry(conGrp, subEntEdgePath2)
+                    Me.AddConstrainedGeometry(conGrp, subEntEdgePath2)
                 Catch ex As Autodesk.AutoCAD.Runtime.Exception
                 End Try
 
