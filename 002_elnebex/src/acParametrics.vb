@@ -75,8 +75,6 @@ Public Class acParametrics
             pSubentityIdPE.GetEdgeVertexSubentities(curve1, subIds(0), startVertexId, endVertexId, arrMidVertexId)
 
             subEntPath = New FullSubentityPath(New ObjectId() {curve1.ObjectId}, subIds(0))
-            Dim startPtSubent As FullSubentityPath = New FullSubentityPath(New ObjectId() {curve1.ObjectId}, startVertexId)
-            Dim endPtSubent As FullSubentityPath = New FullSubentityPath(New ObjectId() {curve1.ObjectId}, endVertexId)
 
             Dim conGrpID As ObjectId = Me.GetConstraintGroup(True, trans2)
             Using conGrp As Assoc2dConstraintGroup = trans2.GetObject(conGrpID, OpenMode.ForWrite, False)
@@ -266,7 +264,6 @@ Public Class acParametrics
             Me.CreateSubEntityPath(curve, subEntEdgePath, trans2)
 
             Dim arrCstGeom() As FullSubentityPath
-            Dim constraint As GeometricalConstraint = Nothing
             Dim conGrpID As ObjectId = Me.GetConstraintGroup(True, trans2)
 
             Using conGrp As Assoc2dConstraintGroup = trans2.GetObject(conGrpID, OpenMode.ForWrite, False)
@@ -276,10 +273,8 @@ Public Class acParametrics
                 End Try
                 ReDim arrCstGeom(0)
                 arrCstGeom(0) = subEntEdgePath
-                constraint = conGrp.AddGeometricalConstraint(GeometricalConstraint.ConstraintType.Horizontal, arrCstGeom)
+                conGrp.AddGeometricalConstraint(GeometricalConstraint.ConstraintType.Horizontal, arrCstGeom)
 
-                Dim listConstraints As New List(Of GeometricalConstraint)
-                listConstraints.Add(constraint)
             End Using
             trans2.Commit()
         End Using
@@ -308,7 +303,6 @@ Public Class acParametrics
                 Dim arrCstGeom(0) As FullSubentityPath
                 arrCstGeom(0) = subEntEdgePath
 
-                Dim constraint As GeometricalConstraint = Nothing
                 Dim assocValueDepID As ObjectId
 
                 ' Same value-dependency pattern: its id becomes the value source of the radius
@@ -320,12 +314,9 @@ Public Class acParametrics
                     assocValueDep.AttachToObject(depObjectId)
                 End Using
 
-                constraint = conGrp.AddRadiusDiameterConstraint(cstGeom,
+                conGrp.AddRadiusDiameterConstraint(cstGeom,
                     RadiusDiameterConstraint.RadDiaConstrType.CircleRadius, assocValueDepID, Nothing)
 
-
-                Dim listConstraints As New List(Of GeometricalConstraint)
-                listConstraints.Add(constraint)
 
             End Using
             trans2.Commit()
@@ -978,7 +969,7 @@ Public Class acParametrics
 
         Using trans2 As Transaction = trans.TransactionManager.StartTransaction
             Dim db As Database = roundedCurve.Database
-            Dim dimRadius As New RadialDimension
+            Dim dimRadius As RadialDimension
 
             Dim dependencyId1 As ObjectId = ObjectId.Null
             Dim dependencyId2 As ObjectId = ObjectId.Null
@@ -1165,8 +1156,6 @@ Public Class acParametrics
         Using trans2 As Transaction = trans.TransactionManager.StartTransaction
             Dim subEntEdgePath As FullSubentityPath = CreateSubEntityPath(roundedCurve, SubentityType.Edge)
 
-            Dim varDiameterID As ObjectId = ObjectId.Null
-
             Dim varID As ObjectId = Me.AddOrModifyVariable(varName, varExpression, trans2)
 
             Dim assocValueDepID As ObjectId
@@ -1223,8 +1212,6 @@ Public Class acParametrics
         Using trans2 As Transaction = trans.TransactionManager.StartTransaction
             Dim subEntEdgePath As FullSubentityPath = CreateSubEntityPath(line1, SubentityType.Edge)
             Dim subEntEdgePath2 As FullSubentityPath = CreateSubEntityPath(line2, SubentityType.Edge)
-
-            Dim varAngleID As ObjectId = ObjectId.Null
 
             Dim varID As ObjectId = Me.AddOrModifyVariable(varName, varExpression, trans2)
             Dim assocValueDepID As ObjectId
@@ -1284,8 +1271,6 @@ Public Class acParametrics
 
             Dim subEntEdgePath As FullSubentityPath = CreateSubEntityPath(point1, SubentityType.Vertex)
             Dim subEntEdgePath2 As FullSubentityPath = CreateSubEntityPath(point2, SubentityType.Vertex)
-
-            Dim varDistanceID As ObjectId = ObjectId.Null
 
             Dim varID As ObjectId = Me.AddOrModifyVariable(varName, varExpression, trans2)
             Dim assocValueDepID As ObjectId
@@ -1679,7 +1664,6 @@ Public Class acParametrics
     ''' null id when the expression was refused or could not be evaluated.
     ''' </summary>
     Function AddOrModifyVariable(varName As String, varExpression As String, sourceObjectID As ObjectId, trans As Transaction) As ObjectId
-        Dim db As Database = sourceObjectID.Database
         Dim varID As ObjectId = ObjectId.Null
 
         Using trans2 As Transaction = trans.TransactionManager.StartTransaction
@@ -1691,7 +1675,6 @@ Public Class acParametrics
 
             'Look through the list of AssocVariables for one with the given name
 
-            Dim objIds As ObjectIdCollection = assocNet.GetActions
             For Each assocActionId As ObjectId In assocNet.GetActions
                 If assocActionId.ObjectClass.IsDerivedFrom(RXObject.GetClass(GetType(AssocVariable))) Then
 
@@ -1752,9 +1735,6 @@ Public Class acParametrics
     ''' evaluated value). Dictionary.Add throws ArgumentException if two variables share a name.
     ''' </summary>
     Function getVariables(sourceObjectID As ObjectId, trans As Transaction) As Dictionary(Of String, Tuple(Of String, Double))
-        Dim db As Database = sourceObjectID.Database
-        Dim varID As ObjectId = ObjectId.Null
-
         Dim varList As New Dictionary(Of String, Tuple(Of String, Double))
 
         Using trans2 As Transaction = trans.TransactionManager.StartTransaction
@@ -1765,7 +1745,6 @@ Public Class acParametrics
                 Dim assocNet As AssocNetwork = CType(trans2.GetObject(assocNetworkID, OpenMode.ForRead), AssocNetwork)
                 Dim assocVar As AssocVariable = Nothing
 
-                Dim objIds As ObjectIdCollection = assocNet.GetActions
                 For Each assocActionId As ObjectId In assocNet.GetActions
                     If assocActionId.ObjectClass.IsDerivedFrom(RXObject.GetClass(GetType(AssocVariable))) Then
 
