@@ -963,10 +963,6 @@ Public Class acParametrics
     ''' </summary>
     Function CreateRadiusDimensionalConstraint(roundedCurve As Curve, _
                                                varID As ObjectId, btrID As ObjectId, trans As Transaction) As ObjectId
-        Dim functionReturnValue As ObjectId = Nothing
-
-        functionReturnValue = (Nothing)
-
         Using trans2 As Transaction = trans.TransactionManager.StartTransaction
             Dim db As Database = roundedCurve.Database
             Dim dimRadius As RadialDimension
@@ -1047,7 +1043,7 @@ Public Class acParametrics
             trans2.Commit()
         End Using
 
-        Return functionReturnValue
+        Return Nothing
     End Function
 
     ''' <summary>
@@ -1515,7 +1511,6 @@ Public Class acParametrics
     ''' class. When the class has none, a message is shown and Nothing is returned.
     ''' </summary>
     Function GetProtocalExtension(ent As Entity) As AssocPersSubentityIdPE
-        Dim functionReturnValue As AssocPersSubentityIdPE = Nothing
         ' Get the subentityId interface for each  entity
         Dim oClass As RXClass = RXObject.GetClass(GetType(AssocPersSubentityIdPE))
         Dim pObj As IntPtr = ent.QueryX(oClass)
@@ -1531,8 +1526,7 @@ Public Class acParametrics
             MessageBox.Show("cannot get subentityIdPE1")
             Return Nothing
         End If
-        functionReturnValue = pSubentityIdPE
-        Return functionReturnValue
+        Return pSubentityIdPE
     End Function
 
     ' This funtion return the Assoc2dconstraintgroup
@@ -1776,8 +1770,6 @@ Public Class acParametrics
     ''' adding it twice. Failures from the group's own AddConstrainedGeometry reach the caller.
     ''' </summary>
     Function AddConstrainedGeometry(constGrp As Assoc2dConstraintGroup, SubEntPath As FullSubentityPath) As ConstrainedGeometry
-        Dim functionReturnValue As ConstrainedGeometry = Nothing
-
         ' Make sure the object has not been added
         Dim nCnt As Integer = constGrp.ConstrainedGeometries.Length
         If nCnt > 0 Then
@@ -1788,8 +1780,7 @@ Public Class acParametrics
                 If nSubEntPaths > 0 Then
                     For J As Integer = 0 To (nSubEntPaths - 1)
                         If GeomItem.FullSubentityPaths(J) = SubEntPath Then
-                            functionReturnValue = GeomItem
-                            Return functionReturnValue
+                            Return GeomItem
                         End If
                     Next
                 End If
@@ -1797,9 +1788,7 @@ Public Class acParametrics
         End If
 
         ' Reached only when no geometry in the group carries this exact path.
-        functionReturnValue = constGrp.AddConstrainedGeometry(SubEntPath)
-
-        Return functionReturnValue
+        Return constGrp.AddConstrainedGeometry(SubEntPath)
     End Function
 
 End Class
