@@ -681,7 +681,7 @@ Public Class acParametrics
 
             Dim conGrpID As ObjectId = Me.GetConstraintGroup(True, trans2)
 
-            Dim ptOnSplineId As ConstrainedCurve = Nothing
+            Dim cstCurve1 As ConstrainedCurve = Nothing
             Using conGrp As Assoc2dConstraintGroup = trans2.GetObject(conGrpID, OpenMode.ForWrite, False)
 
 
@@ -690,9 +690,9 @@ Public Class acParametrics
                     cstGeom = Me.AddConstrainedGeometry(conGrp, subEntEdgePath)
                 Catch ex As Autodesk.AutoCAD.Runtime.Exception
                 End Try
-                ' ptOnSplineId keeps the first spline's geometry. cstGeom is then reset, so from
+                ' cstCurve1 keeps the first spline's geometry. cstGeom is then reset, so from
                 ' here on it only holds the second spline's geometry.
-                ptOnSplineId = cstGeom
+                cstCurve1 = cstGeom
 
                 cstGeom = Nothing
                 Try
@@ -701,7 +701,7 @@ Public Class acParametrics
                 End Try
 
                 ' Add the 'G2 - smooth' geometry constraint between them
-                Dim arrCstKeyPntArr1() As ConstrainedImplicitPoint = ptOnSplineId.ConstrainedImplicitPoints
+                Dim arrCstKeyPntArr1() As ConstrainedImplicitPoint = cstCurve1.ConstrainedImplicitPoints
                 Dim arrCstKeyPntArr2() As ConstrainedImplicitPoint =
                         (CType(cstGeom, ConstrainedCurve)).ConstrainedImplicitPoints
                 ' G2Smooth is placed on the first implicit point of each spline's constrained
