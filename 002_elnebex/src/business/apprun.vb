@@ -106,11 +106,11 @@ Public Class apprun
             Dim file1 As String = folder1 & "\settings3.xml"
 
             If IO.File.Exists(file1) = True Then
-                Using reader3 As New IO.FileStream(file1, IO.FileMode.OpenOrCreate)
-                    Using writer3 As New IO.StreamReader(reader3)
+                Using stream3 As New IO.FileStream(file1, IO.FileMode.OpenOrCreate)
+                    Using reader3 As New IO.StreamReader(stream3)
                         Dim ser1 As New Xml.Serialization.XmlSerializer(GetType(klase.settings1))
-                        sets1 = ser1.Deserialize(writer3)
-                        writer3.Close()
+                        sets1 = ser1.Deserialize(reader3)
+                        reader3.Close()
                         sets1.loaded()
                         ' A saved file still flagged as first run is thrown away. Defaults replace
                         ' it, the intro is shown, and the defaults are saved.
@@ -144,11 +144,11 @@ Public Class apprun
             Dim file1 As String = folder1 & "\mathformula3.xml"
 
             If IO.File.Exists(file1) = True Then
-                Using reader3 As New IO.FileStream(file1, IO.FileMode.OpenOrCreate)
-                    Using writer3 As New IO.StreamReader(reader3)
+                Using stream3 As New IO.FileStream(file1, IO.FileMode.OpenOrCreate)
+                    Using reader3 As New IO.StreamReader(stream3)
                         Dim ser1 As New Xml.Serialization.XmlSerializer(GetType(klase.mathformulasettings))
-                        math1 = ser1.Deserialize(writer3)
-                        writer3.Close()
+                        math1 = ser1.Deserialize(reader3)
+                        reader3.Close()
                     End Using
                 End Using
             End If
