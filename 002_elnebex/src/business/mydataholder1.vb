@@ -808,9 +808,9 @@ Public Class mydataholder1
     ''' </summary>
     Public Sub exportTXT(path As String, ByRef items As List(Of LengthAreaObject))
         Try
-            Using sr = New StreamWriter(path)
+            Using sw = New StreamWriter(path)
                 For Each item As LengthAreaObject In items
-                    sr.WriteLine(getvaluesAndNameText(item))
+                    sw.WriteLine(getvaluesAndNameText(item))
                 Next
             End Using
 
@@ -826,16 +826,16 @@ Public Class mydataholder1
             ' from a decimal comma, for example ";" in many locales that use a comma as the
             ' decimal separator. Fields are not quoted.
             Dim delimiter As String = apprun.mydata1.appSettings.cultureNum.TextInfo.ListSeparator
-            Using sr = New StreamWriter(path)
+            Using sw = New StreamWriter(path)
                 ' Rounded display strings, or full-precision strings of the scaled values. The
                 ' formula column is always the display text.
                 If apprun.mydata1.appSettings.exportRoundValues Then
                     For Each item As LengthAreaObject In items
-                        sr.WriteLine(item.name + delimiter + item.length + delimiter + item.area + delimiter + item.formulaRes)
+                        sw.WriteLine(item.name + delimiter + item.length + delimiter + item.area + delimiter + item.formulaRes)
                     Next
                 Else
                     For Each item As LengthAreaObject In items
-                        sr.WriteLine(item.name + delimiter + mathCalc.convertToStringMax(item.lengthS) + delimiter + mathCalc.convertToStringMax(item.areaS) + delimiter + item.formulaRes)
+                        sw.WriteLine(item.name + delimiter + mathCalc.convertToStringMax(item.lengthS) + delimiter + mathCalc.convertToStringMax(item.areaS) + delimiter + item.formulaRes)
                     Next
                 End If
 
