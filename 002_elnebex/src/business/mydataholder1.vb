@@ -407,23 +407,23 @@ Public Class mydataholder1
         ' The total is the sum of the per-object results, not the formula applied to the summed L
         ' and A, so the two differ for formulas that are not linear. For example, with L^2 and
         ' lengths 2 and 3, formulasum is 13 while formulacalc is 25.
-        Dim n As Double = 0
+        Dim total As Double = 0
 
         If apprun.mydata1.appSettings.precisionAsDisplayed Then
             If Me.helper.listhasselecteditems Then
-                n = Me.lengthAreaList.Where(Function(x) x.isSelectedinList = True).Sum(Function(x) x.formulaRS)
+                total = Me.lengthAreaList.Where(Function(x) x.isSelectedinList = True).Sum(Function(x) x.formulaRS)
             Else
-                n = lengthAreaList.Sum(Function(x) x.formulaRS)
+                total = lengthAreaList.Sum(Function(x) x.formulaRS)
             End If
         Else
             If Me.helper.listhasselecteditems Then
-                n = Me.lengthAreaList.Where(Function(x) x.isSelectedinList = True).Sum(Function(x) x.formulaResN)
+                total = Me.lengthAreaList.Where(Function(x) x.isSelectedinList = True).Sum(Function(x) x.formulaResN)
             Else
-                n = lengthAreaList.Sum(Function(x) x.formulaResN)
+                total = lengthAreaList.Sum(Function(x) x.formulaResN)
             End If
         End If
 
-        cumulative.formulasum = selectedF.getResultPrefixSufixRoundingTextForAnyNumber(n)
+        cumulative.formulasum = selectedF.getResultPrefixSufixRoundingTextForAnyNumber(total)
 
         If apprun.mydata1.appSettings.useCADParametricVars Then
             ' G17 with the invariant culture writes a string that round-trips the double exactly
