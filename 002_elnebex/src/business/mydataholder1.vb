@@ -377,11 +377,11 @@ Public Class mydataholder1
                     ' getAcFormula and is always marked as text. Without fields it holds the
                     ' computed result.
                     If apprun.mydata1.appSettings.useFields Then
-                        Dim ii As New formulaResItem With {.resText = lao.getAcFormula(selectedF), .hasError = selectedF.hasError, .isText = True, .resN = selectedF.resultN}
-                        lao.listOfFormulaRes.Add(ii)
+                        Dim resItem As New formulaResItem With {.resText = lao.getAcFormula(selectedF), .hasError = selectedF.hasError, .isText = True, .resN = selectedF.resultN}
+                        lao.listOfFormulaRes.Add(resItem)
                     Else
-                        Dim ii As New formulaResItem With {.resText = selectedF.resultText, .hasError = selectedF.hasError, .isText = selectedF.hasTextResult, .resN = selectedF.resultN}
-                        lao.listOfFormulaRes.Add(ii)
+                        Dim resItem As New formulaResItem With {.resText = selectedF.resultText, .hasError = selectedF.hasError, .isText = selectedF.hasTextResult, .resN = selectedF.resultN}
+                        lao.listOfFormulaRes.Add(resItem)
                     End If
                     l += 1
                 Next
@@ -446,8 +446,8 @@ Public Class mydataholder1
                 cumulative.varsNum("n") = New Double(0) {}
                 cumulative.varsStr("tag") = New String() {"<tag>"}
                 selectedF.EvaluateValues(cumulative.varsNum, cumulative.varsStr)
-                Dim ii As New formulaResItem With {.resText = selectedF.resultText, .hasError = selectedF.hasError, .isText = selectedF.hasTextResult, .resN = selectedF.resultN}
-                cumulative.listOfFormulaRes.Add(ii)
+                Dim resItem As New formulaResItem With {.resText = selectedF.resultText, .hasError = selectedF.hasError, .isText = selectedF.hasTextResult, .resN = selectedF.resultN}
+                cumulative.listOfFormulaRes.Add(resItem)
             Next
         End If
     End Sub
