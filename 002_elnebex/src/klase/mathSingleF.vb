@@ -174,9 +174,9 @@ Public Class mathSingleF
 
             ' Test values overwrite element 0 of the shared "L" and "A" entries, so cumulative
             ' evaluations see them until rewritten.
-            Dim bus As klase.cumulativeLengthAreaObject = apprun.mydata1.activeData.cumulative
-            bus.varsNum("L")(0) = mathCalc.convertToNum(length)
-            bus.varsNum("A")(0) = mathCalc.convertToNum(area)
+            Dim cumulative As klase.cumulativeLengthAreaObject = apprun.mydata1.activeData.cumulative
+            cumulative.varsNum("L")(0) = mathCalc.convertToNum(length)
+            cumulative.varsNum("A")(0) = mathCalc.convertToNum(area)
             ' Rounding settings go onto the shared parser before parsing and stay set for later
             ' callers.
             mathCalc.mparser.roundResultDecimals = apprun.mydata1.activeData.globalRound
@@ -185,7 +185,7 @@ Public Class mathSingleF
 
 
             _tokenizedformula = mathCalc.mparser(formula)
-            Me.resultN = mathCalc.mparser.getValue(_tokenizedformula, bus.varsNum, bus.varsStr)
+            Me.resultN = mathCalc.mparser.getValue(_tokenizedformula, cumulative.varsNum, cumulative.varsStr)
 
             ' Read immediately, since the next parse on the shared parser replaces these values.
             _resultTextIfThereWasTextInFormula = mathCalc.mparser.getText

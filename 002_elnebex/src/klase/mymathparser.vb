@@ -95,7 +95,7 @@ Public Class mymathparser
     ''' Read values from tokenized formula
     ''' </summary>
     ''' <param name="tokenizedformula">cached formula</param>
-    ''' <param name="vars">Vars Should be bus.varsNum</param>
+    ''' <param name="vars">Vars Should be cumulative.varsNum</param>
     ''' <returns>number and text value</returns>
     Public Function getValue(ByVal tokenizedformula As ReadOnlyCollection(Of String), vars As System.Collections.Generic.Dictionary(Of String, Double()), varsStr As System.Collections.Generic.Dictionary(Of String, String())) As Double
         ' Any exception is swallowed: the result becomes 0 and hasError is set, so a 0 result is
