@@ -169,8 +169,8 @@ Public Class mathSingleF
         If Not String.IsNullOrEmpty(formula) Then
             ' Assigning through the properties re-enters EvaluateTestValues, so one call can
             ' evaluate up to three times; recursion stops because both values are then non-empty.
-            If String.IsNullOrEmpty(length) Then length = New String("0")
-            If String.IsNullOrEmpty(area) Then area = New String("0")
+            If String.IsNullOrEmpty(length) Then length = "0"
+            If String.IsNullOrEmpty(area) Then area = "0"
 
             ' Test values overwrite element 0 of the shared "L" and "A" entries, so cumulative
             ' evaluations see them until rewritten.
