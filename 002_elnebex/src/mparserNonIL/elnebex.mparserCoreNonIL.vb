@@ -103,14 +103,14 @@ Namespace mparserNonIL
         Public Function StdDev(data As IEnumerable(Of Double)) As Double
             Return StdDevLogic(data, 1)
         End Function
-        Private Function StdDevLogic(data As IEnumerable(Of Double), buffer As Integer) As Double
+        Private Function StdDevLogic(data As IEnumerable(Of Double), correction As Integer) As Double
             If data Is Nothing Then Throw New ArgumentNullException("empty set")
             ' An empty sequence throws InvalidOperationException here.
             Dim MathMean As Double = data.Average()
             Dim squaresOfDeviations As List(Of Double) = data.Select(Function(u) (MathMean - u) ^ 2).ToList
-            ' For {2,4}: mean 3, sum of squares 2, so buffer 0 gives 1 and buffer 1 gives about
-            ' 1.414. A single value with buffer 1 divides 0 by 0 and gives NaN.
-            Return Math.Sqrt(squaresOfDeviations.Sum / (squaresOfDeviations.Count - buffer))
+            ' For {2,4}: mean 3, sum of squares 2, so correction 0 gives 1 and correction 1 gives about
+            ' 1.414. A single value with correction 1 divides 0 by 0 and gives NaN.
+            Return Math.Sqrt(squaresOfDeviations.Sum / (squaresOfDeviations.Count - correction))
         End Function
 
     End Module
