@@ -40,7 +40,7 @@ Public Class acTools
         ' Intersecting the curve with itself counts self-crossings and overlaps, projected along
         ' the plane normal.
         Dim cci As New CurveCurveIntersector3d(projectedCurve, projectedCurve,
-         DirectCast(testcurve, Entity).GetPlane().Normal)
+         testcurve.GetPlane().Normal)
         intersectionsNum = cci.NumberOfIntersectionPoints
 
         Dim overlapingNum As Integer = cci.OverlapCount()
@@ -55,7 +55,7 @@ Public Class acTools
             ' the curve crosses the closing line.
             Dim ln As New Line(testcurve.StartPoint, testcurve.EndPoint)
             Dim lnCurve As Curve3d = ln.GetGeCurve()
-            Dim cci2 As New CurveCurveIntersector3d(projectedCurve, lnCurve, DirectCast(testcurve, Entity).GetPlane().Normal)
+            Dim cci2 As New CurveCurveIntersector3d(projectedCurve, lnCurve, testcurve.GetPlane().Normal)
             startend = cci2.NumberOfIntersectionPoints
             ln.Dispose()
             lnCurve.Dispose()
