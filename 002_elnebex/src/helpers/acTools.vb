@@ -81,7 +81,6 @@ Public Class acTools
         ' Without a PickFirst set the list comes back empty.
         If (res.Status = PromptStatus.OK) Then
             s = res.Value.GetObjectIds().ToList
-            res = Nothing
         End If
         Return s
     End Function
@@ -117,7 +116,6 @@ Public Class acTools
     Private Shared Function getEntityExtents(ByRef oids As List(Of ObjectId)) As Extents3d
         Dim acDoc As Document = Application.DocumentManager.MdiActiveDocument
         Dim acCurDb As Database = acDoc.Database
-        Dim ed As Editor = acDoc.Editor
 
         Dim extents As Extents3d = New Extents3d()
 
@@ -141,7 +139,6 @@ Public Class acTools
 
                     Else
 
-                        Dim te As Extents3d = acEnt.GeometricExtents
                         singleobjectextents = acEnt.GeometricExtents
                     End If
 
