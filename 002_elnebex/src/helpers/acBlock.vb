@@ -16,7 +16,6 @@ Public Class acBlock
     ''' </summary>
     Public Shared Function getBlockNamePick() As String
         Dim strBlName As String = ""
-        Dim blcoll As New ObservableCollection(Of attribMapToFunction)
 
         Dim acCurDb As Database = HostApplicationServices.WorkingDatabase
         If acCurDb Is Nothing Then
@@ -24,7 +23,6 @@ Public Class acBlock
         End If
 
         Dim acDoc As Document = Application.DocumentManager.GetDocument(acCurDb)
-        Dim ed As Editor = acDoc.Editor
         Dim edh As New EditorHelper(acDoc)
         Dim pr As PromptEntityResult = edh.PromptForObject(ControlChars.CrLf & "Select block",
     GetType(BlockReference), True)
@@ -60,7 +58,6 @@ Public Class acBlock
         End If
 
         Dim acDoc As Document = Application.DocumentManager.GetDocument(acCurDb)
-        Dim ed As Editor = acDoc.Editor
         Dim edh As New EditorHelper(acDoc)
         Dim pr As PromptEntityResult = edh.PromptForObject(ControlChars.CrLf & "Select block",
     GetType(BlockReference), True)
@@ -177,7 +174,6 @@ Public Class acBlock
     End Function
     Public Shared Function getBlockNames() As List(Of String)
         Dim lista As New List(Of String)
-        Dim blcoll As New ObservableCollection(Of attribMapToFunction)
 
 
         Dim acCurDb As Database = HostApplicationServices.WorkingDatabase
