@@ -35,7 +35,6 @@ Public Class acTable
     Public Shared Sub insertAcTable(objects As List(Of klase.LengthAreaObject), cumulative As klase.cumulativeLengthAreaObject, showN As Boolean, showL As Boolean, showA As Boolean, showF As Boolean, useFields As Boolean)
         Dim acCurDb As Database = HostApplicationServices.WorkingDatabase
         Dim acDoc As Document = Core.Application.DocumentManager.GetDocument(acCurDb)
-        Dim acCurEd As Editor = acDoc.Editor
         Dim edh As EditorHelper = New EditorHelper(acDoc)
 
         Dim kom As PromptResult
