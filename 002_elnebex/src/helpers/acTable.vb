@@ -37,71 +37,71 @@ Public Class acTable
         Dim acDoc As Document = Core.Application.DocumentManager.GetDocument(acCurDb)
         Dim edh As EditorHelper = New EditorHelper(acDoc)
 
-        Dim kom As PromptResult
-        kom = edh.PromptForKeywordSelection(vbLf & "Inserting table into: ", New List(Of String) From {"New", "Existing"}, False, tablesource)
-        If kom.Status <> PromptStatus.OK Then
+        Dim sourceRes As PromptResult
+        sourceRes = edh.PromptForKeywordSelection(vbLf & "Inserting table into: ", New List(Of String) From {"New", "Existing"}, False, tablesource)
+        If sourceRes.Status <> PromptStatus.OK Then
             Exit Sub
         End If
-        If kom.StringResult = "Existing" Then
-            Dim asd As PromptEntityResult
-            asd = edh.PromptForObject(vbCrLf & "Select table", GetType(Autodesk.AutoCAD.DatabaseServices.Table), True)
-            If asd.Status <> PromptStatus.OK Then
+        If sourceRes.StringResult = "Existing" Then
+            Dim tableRes As PromptEntityResult
+            tableRes = edh.PromptForObject(vbCrLf & "Select table", GetType(Autodesk.AutoCAD.DatabaseServices.Table), True)
+            If tableRes.Status <> PromptStatus.OK Then
                 Exit Sub
             End If
-            Dim kom1 As PromptIntegerResult
-            kom1 = edh.PromptForInteger(vbCrLf & "Start at column: ", startColNum)
-            If kom1.Status <> PromptStatus.OK Then
+            Dim colRes As PromptIntegerResult
+            colRes = edh.PromptForInteger(vbCrLf & "Start at column: ", startColNum)
+            If colRes.Status <> PromptStatus.OK Then
                 Exit Sub
             End If
-            Dim kom2 As PromptIntegerResult
-            kom2 = edh.PromptForInteger(vbCrLf & "Start at row: ", startRowNum)
-            If kom2.Status <> PromptStatus.OK Then
+            Dim rowRes As PromptIntegerResult
+            rowRes = edh.PromptForInteger(vbCrLf & "Start at row: ", startRowNum)
+            If rowRes.Status <> PromptStatus.OK Then
                 Exit Sub
             End If
-            Dim kom3 As PromptResult
-            kom3 = edh.PromptForKeywordSelection(vbCrLf & "Add Sum: ", {"Yes", "No"}, False, addSumRowText)
-            If kom3.Status <> PromptStatus.OK Then
+            Dim sumRes As PromptResult
+            sumRes = edh.PromptForKeywordSelection(vbCrLf & "Add Sum: ", {"Yes", "No"}, False, addSumRowText)
+            If sumRes.Status <> PromptStatus.OK Then
                 Exit Sub
             End If
-            addSumRowText = kom3.StringResult
+            addSumRowText = sumRes.StringResult
             Dim addSum As Boolean = False
             If addSumRowText = "Yes" Then
                 addSum = True
             End If
             ' The new start cell is remembered only once every prompt has succeeded. A cancel
             ' leaves the previous defaults and the table untouched.
-            startColNum = kom1.Value
-            startRowNum = kom2.Value
-            tablesource = kom.StringResult
-            insertToExistingAcTable(asd.ObjectId, startColNum, startRowNum, objects, cumulative, showN, showL, showA, showF, addSum, useFields)
+            startColNum = colRes.Value
+            startRowNum = rowRes.Value
+            tablesource = sourceRes.StringResult
+            insertToExistingAcTable(tableRes.ObjectId, startColNum, startRowNum, objects, cumulative, showN, showL, showA, showF, addSum, useFields)
         End If
 
-        If kom.StringResult = "New" Then
-            Dim asd As PromptPointResult
-            asd = edh.PromptForPoint(vbCrLf & "Select insert point for table:")
-            If asd.Status <> PromptStatus.OK Then
+        If sourceRes.StringResult = "New" Then
+            Dim pointRes As PromptPointResult
+            pointRes = edh.PromptForPoint(vbCrLf & "Select insert point for table:")
+            If pointRes.Status <> PromptStatus.OK Then
                 Exit Sub
             End If
-            Dim kom1 As PromptResult
-            kom1 = edh.PromptForText(vbCrLf & "Table title: ", titleLine)
-            If kom1.Status <> PromptStatus.OK Then
+            Dim titleRes As PromptResult
+            titleRes = edh.PromptForText(vbCrLf & "Table title: ", titleLine)
+            If titleRes.Status <> PromptStatus.OK Then
                 Exit Sub
             End If
 
-            Dim kom3 As PromptResult
-            kom3 = edh.PromptForKeywordSelection(vbCrLf & "Add Sum: ", {"Yes", "No"}, False, addSumRowText)
-            If kom3.Status <> PromptStatus.OK Then
+            Dim sumRes As PromptResult
+            sumRes = edh.PromptForKeywordSelection(vbCrLf & "Add Sum: ", {"Yes", "No"}, False, addSumRowText)
+            If sumRes.Status <> PromptStatus.OK Then
                 Exit Sub
             End If
-            addSumRowText = kom3.StringResult
+            addSumRowText = sumRes.StringResult
             Dim addSum As Boolean = False
             If addSumRowText = "Yes" Then
                 addSum = True
             End If
 
-            titleLine = kom1.StringResult
-            tablesource = kom.StringResult
-            insertToNewAcTable(asd.Value, objects, cumulative, showN, showL, showA, showF, addSum, useFields, titleLine)
+            titleLine = titleRes.StringResult
+            tablesource = sourceRes.StringResult
+            insertToNewAcTable(pointRes.Value, objects, cumulative, showN, showL, showA, showF, addSum, useFields, titleLine)
         End If
     End Sub
 
