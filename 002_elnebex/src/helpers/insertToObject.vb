@@ -125,7 +125,7 @@ Public Class insertToObject
                         Dim objent As Entity = DirectCast(tr.GetObject(lengtharea.oid, OpenMode.ForRead), Entity)
                         Dim iparam As New insParameters
                         Select Case lengtharea.entityclass
-                            Case 1  ' line
+                            Case acklase.entClass.curve
                                 Dim curve = DirectCast(objent, Curve)
                                 ' Constraining is done only for Horizontal. When it applies,
                                 ' mostReadable and orientation are not used.
@@ -147,14 +147,14 @@ Public Class insertToObject
                                                     lengtharea.listOfFormulaRes, orientation, normal)
                                     End If
                                 End If
-                            Case 2  ' boondingbox entities
+                            Case acklase.entClass.hatch
                                 iparam.point = getBoxCenterPoint3d(objent)
                                 ' The angle here is always 0, so the rotation is minus the UCS X
                                 ' angle, and rotatePolicy and mostReadable have no effect on these
                                 ' objects.
                                 insertBlock(blkTblRec, blockDef, tr, iparam.point, toMostReadable(iparam.angle, ucscs, True), blkMap, lengtharea.listOfFormulaRes, orientation, normal)
 
-                            Case 3 ' region
+                            Case acklase.entClass.region
                                 Dim reg = DirectCast(objent, Region)
                                 iparam = getRegionInsPars(rotatePolicy, reg, normal)
                                 If mostReadable Then
@@ -169,7 +169,7 @@ Public Class insertToObject
                                 End If
 
 
-                            Case 4 'circle,ellipse, spline and other (GetBound Box) entities
+                            Case acklase.entClass.surface
                                 ' As in the bounding-box case, rotatePolicy and mostReadable have
                                 ' no effect and the block goes to the box center.
                                 iparam.point = getBoxCenterPoint3d(objent)
@@ -369,7 +369,7 @@ colordone:
                     Dim objent As Entity = DirectCast(tr.GetObject(lengtharea.oid, OpenMode.ForRead), Entity)
                     Dim iparam As New insParameters
                     Select Case lengtharea.entityclass
-                        Case 1  ' line
+                        Case acklase.entClass.curve
                             Dim curve As Curve = DirectCast(objent, Curve)
                             iparam = getCurveInsPars(rotatePolicy, curve, normal)
                             If mostReadable Then
@@ -383,14 +383,14 @@ colordone:
                                            orientation, normal)
                             End If
 
-                        Case 2  ' boondingbox entities
+                        Case acklase.entClass.hatch
                             iparam.point = getBoxCenterPoint3d(objent)
                             insertMText(blkTblRec, tr, iparam.point, toMostReadable(iparam.angle, ucscs, True),
                                        lengtharea.bus.getvaluesAndNameTextCAD(lengtharea),
                                            orientation, normal)
 
 
-                        Case 3 ' region
+                        Case acklase.entClass.region
                             Dim reg As Region = DirectCast(objent, Region)
                             iparam = getRegionInsPars(rotatePolicy, reg, normal)
                             If mostReadable Then
@@ -405,7 +405,7 @@ colordone:
                             End If
 
 
-                        Case 4 'circle,ellipse, spline and other (GetBound Box) entities
+                        Case acklase.entClass.surface
                             iparam.point = getBoxCenterPoint3d(objent)
                             insertMText(blkTblRec, tr, iparam.point,
                                 toMostReadable(iparam.angle, ucscs, True),
