@@ -539,11 +539,11 @@ colordone:
 
     Public Shared Function getRegionCentroid(region As Region) As Point3d
         Dim solid As New Solid3d()
-        solid.Extrude(DirectCast(region, Region), 2, 0)
+        solid.Extrude(region, 2, 0)
         ' Extruding by 2 along the region normal puts the solid's centroid 1 unit off the region
         ' plane, and subtracting the unit normal brings it back onto the plane. Example: a region
         ' on z=0 with normal (0,0,1) gives a solid centroid at z=1 and a result at z=0.
-        Dim midPoint As Point3d = solid.MassProperties.Centroid - DirectCast(region, Region).Normal
+        Dim midPoint As Point3d = solid.MassProperties.Centroid - region.Normal
         solid.Dispose()
         Return midPoint
     End Function
