@@ -279,7 +279,6 @@ Public Class insertToObject
                                 If fresItem.isText Then Continue For
                                 ' Example: 40000 Mod 32767 gives 7233.
                                 Dim drVal As Short = Convert.ToInt16(fresItem.resN Mod Int16.MaxValue)
-                                Dim curvalue = dbrp.Value
                                 If dbrp.GetAllowedValues.Count > 0 Then
                                     For Each item As Short In dbrp.GetAllowedValues
                                         If drVal = item Then
@@ -513,8 +512,7 @@ colordone:
 
         Dim start As Double = curve.GetDistanceAtParameter(curve.StartParam)
         Dim [end] As Double = curve.GetDistanceAtParameter(curve.EndParam)
-        Dim midPoint As Point3d = curve.GetPointAtDist(start + ([end] - start) / 2.0)
-        Return midPoint
+        Return curve.GetPointAtDist(start + ([end] - start) / 2.0)
     End Function
 
     ''' <summary>
