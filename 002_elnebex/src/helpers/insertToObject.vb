@@ -206,18 +206,18 @@ Public Class insertToObject
         For Each ObjId As ObjectId In blockDef
             Dim entity As Entity = DirectCast(trans.GetObject(ObjId, OpenMode.ForRead), Entity)
             If TypeOf entity Is AttributeDefinition Then
-                Dim ct As AttributeDefinition = DirectCast(entity, AttributeDefinition)
-                If ct IsNot Nothing AndAlso Not ct.Constant Then
+                Dim attDef As AttributeDefinition = DirectCast(entity, AttributeDefinition)
+                If attDef IsNot Nothing AndAlso Not attDef.Constant Then
                     Using attRef As New AttributeReference()
                         ' BlockTransform places the attribute by the reference's current position
                         ' and rotation, so a reference must be positioned before fillBlock runs.
-                        attRef.SetAttributeFromBlock(ct, acNewBlockRef.BlockTransform)
+                        attRef.SetAttributeFromBlock(attDef, acNewBlockRef.BlockTransform)
                         acNewBlockRef.AttributeCollection.AppendAttribute(attRef)
                         trans.AddNewlyCreatedDBObject(attRef, True)
                         ' Only the first checked, non-dynamic entry whose name equals the tag is
                         ' used. A tag with no match keeps its default text.
                         Dim attfunction = blkmap.attnameToFormulaList _
-                            .Where(Function(x) x.isChecked AndAlso x.attribName = ct.Tag AndAlso Not x.isDynamic) _
+                            .Where(Function(x) x.isChecked AndAlso x.attribName = attDef.Tag AndAlso Not x.isDynamic) _
                             .FirstOrDefault 'indexOfFunction
                         ' indexOfFunction is an index into fresList, and a negative value means no
                         ' formula is bound.
