@@ -268,7 +268,7 @@ Public Class insertToObject
                                     For Each item As Integer In dbrp.GetAllowedValues
                                         If drVal = item Then
                                             dbrp.Value = drVal
-                                            GoTo colordone
+                                            GoTo propertyDone
                                         End If
                                     Next
                                     Continue For 'next property
@@ -283,7 +283,7 @@ Public Class insertToObject
                                     For Each item As Short In dbrp.GetAllowedValues
                                         If drVal = item Then
                                             dbrp.Value = drVal
-                                            GoTo colordone
+                                            GoTo propertyDone
                                         End If
                                     Next
                                     Continue For 'next property
@@ -303,7 +303,7 @@ Public Class insertToObject
                                     For Each item As Byte In dbrp.GetAllowedValues
                                         If drVal = item Then
                                             dbrp.Value = drVal
-                                            GoTo colordone
+                                            GoTo propertyDone
                                         End If
                                     Next
                                     Continue For 'next property
@@ -317,7 +317,7 @@ Public Class insertToObject
                                 For Each item As String In dbrp.GetAllowedValues
                                     If fresItem.resText = item Then
                                         dbrp.Value = fresItem.resText
-                                        GoTo colordone
+                                        GoTo propertyDone
                                     End If
                                 Next
                                 Continue For
@@ -331,7 +331,7 @@ Public Class insertToObject
                             Case Else
                                 Continue For
                         End Select
-colordone:
+propertyDone:
                     End If
                 End If
             Next
