@@ -271,9 +271,7 @@ Public Class acObjectTrackedList4(Of T As {New, acNETbaseLIGHT})
 #Region "ReadAndWrite"
     Public Sub readInitialValues()
         If _dictionary.Count > 0 Then
-            Dim adoc As Document
             Dim db As Database = HostApplicationServices.WorkingDatabase
-            adoc = Autodesk.AutoCAD.ApplicationServices.Core.Application.DocumentManager.GetDocument(db)
             Using trans As Transaction = db.TransactionManager.StartTransaction
                 readInitialValues(trans)
                 trans.Commit()
@@ -337,7 +335,6 @@ Public Class acObjectTrackedList4(Of T As {New, acNETbaseLIGHT})
     Private _lastModified As ObjectId
     Public Sub readUpdateValues(items As IEnumerable(Of T), notifyUI As Boolean)
         Dim db As Database = HostApplicationServices.WorkingDatabase
-        Dim adoc As Document = Autodesk.AutoCAD.ApplicationServices.Core.Application.DocumentManager.GetDocument(db)
         Using trans As OpenCloseTransaction = db.TransactionManager.StartOpenCloseTransaction
             If notifyUI Then
                 readUpdateValuesAndNotify(items, trans)
