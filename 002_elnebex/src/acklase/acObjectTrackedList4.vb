@@ -378,9 +378,9 @@ Public Class acObjectTrackedList4(Of T As {New, acNETbaseLIGHT})
     Private Sub ContainedElementChanged(ByVal sender_o As Object, ByVal e As System.ComponentModel.PropertyChangedEventArgs)
         Select Case e.PropertyName
             Case 4
-            Case 2
+            Case RequestType.Read
                 _hasAcObjRequestRead = True
-            Case 1
+            Case RequestType.Write
                 hasNetChangedObjects = True
         End Select
     End Sub
