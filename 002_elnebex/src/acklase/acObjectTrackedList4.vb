@@ -392,9 +392,9 @@ Public Class acObjectTrackedList4(Of T As {New, acNETbaseLIGHT})
         Set(value As Boolean)
             ' Only the change from False to True raises hasBeenNetModified and hooks Idle. Further
             ' edits before the write add no more handlers.
-            Dim again As Boolean = _hasNetModifiedObjects
+            Dim old As Boolean = _hasNetModifiedObjects
             _hasNetModifiedObjects = value
-            If value And (again = False) Then
+            If value And (old = False) Then
                 RaiseEvent hasBeenNetModified()
                 If isAutoWriteEnabled Then
                     AddHandler Autodesk.AutoCAD.ApplicationServices.Core.Application.Idle, AddressOf acIdle_to_write
@@ -405,9 +405,9 @@ Public Class acObjectTrackedList4(Of T As {New, acNETbaseLIGHT})
 
     Private Sub acIdle_to_write(ByVal o As Object, ByVal e As EventArgs)
         RemoveHandler Autodesk.AutoCAD.ApplicationServices.Core.Application.Idle, AddressOf acIdle_to_write
-        Dim addIdle = (From i In Items Where i.isRequestingWrite)
+        Dim requestingWrite = (From i In Items Where i.isRequestingWrite)
         Try
-            writeValues(addIdle)
+            writeValues(requestingWrite)
         Finally
             ' Resetting re-arms the False-to-True change for the next edit, also after a failed write.
             hasNetChangedObjects = False
