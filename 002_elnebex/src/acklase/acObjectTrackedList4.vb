@@ -434,16 +434,16 @@ Public Class acObjectTrackedList4(Of T As {New, acNETbaseLIGHT})
     End Function
 
     Private Sub callSetProperty(ByVal inst As T, ByVal name As String, ByVal p As Object())
-        Dim met As Reflection.PropertyInfo = inst.GetType.GetProperty(name)
-        If Not met Is Nothing Then
-            met.SetValue(inst, p(0), Nothing)
+        Dim prop As Reflection.PropertyInfo = inst.GetType.GetProperty(name)
+        If Not prop Is Nothing Then
+            prop.SetValue(inst, p(0), Nothing)
         End If
     End Sub
     Private Function callGetProperty(ByVal inst As T, ByVal name As String, ByVal p As Object()) As Object
         Dim res As Object = Nothing
-        Dim met As Reflection.PropertyInfo = inst.GetType.GetProperty(name)
-        If Not met Is Nothing Then
-            res = met.GetValue(inst, Nothing)
+        Dim prop As Reflection.PropertyInfo = inst.GetType.GetProperty(name)
+        If Not prop Is Nothing Then
+            res = prop.GetValue(inst, Nothing)
         End If
         Return res
     End Function
