@@ -94,13 +94,13 @@ Public Class acXrecSingle_OLDD(Of T)
         If oidIsConnectedToAcad = True Then Exit Sub
         _name = newname
 
-        Dim ids As ObjectId
+        Dim existingId As ObjectId
         Dim ent As Entity = trans.GetObject(owners_oid, OpenMode.ForRead)
 
-        ids = checkIfExists(ent, trans)
+        existingId = checkIfExists(ent, trans)
         ' An existing record is reused and never replaced.
-        If ids.IsValid = True Then
-            oid = ids
+        If existingId.IsValid = True Then
+            oid = existingId
 
             register_oid_events(trans, True)
 
