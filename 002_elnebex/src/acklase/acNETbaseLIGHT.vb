@@ -290,8 +290,8 @@ Public MustInherit Class acNETbaseLIGHT
         ' Throws if propertyName is not a public property of model. Convert.ChangeType coerces the
         ' value to the property's type, so a Double 2.5 written to an Integer property is stored
         ' as 2.
-        Dim t As System.Reflection.PropertyInfo = model.[GetType]().GetProperty(propertyName)
-        model.[GetType]().GetProperty(propertyName).SetValue(model, Convert.ChangeType(value, t.PropertyType), Nothing)
+        Dim prop As System.Reflection.PropertyInfo = model.[GetType]().GetProperty(propertyName)
+        model.[GetType]().GetProperty(propertyName).SetValue(model, Convert.ChangeType(value, prop.PropertyType), Nothing)
     End Sub
 
     ''' <summary>
@@ -299,11 +299,11 @@ Public MustInherit Class acNETbaseLIGHT
     ''' propsToRead read back as Nothing instead of throwing.
     ''' </summary>
     Private Function GetPropertyValue(ByVal model As Object, ByVal propertyName As String) As Object
-        Dim t As System.Reflection.PropertyInfo = model.[GetType]().GetProperty(propertyName)
-        If t Is Nothing Then
+        Dim prop As System.Reflection.PropertyInfo = model.[GetType]().GetProperty(propertyName)
+        If prop Is Nothing Then
             Return Nothing
         Else
-            Return Convert.ChangeType(model.[GetType]().GetProperty(propertyName).GetValue(model, Nothing), t.PropertyType)
+            Return Convert.ChangeType(model.[GetType]().GetProperty(propertyName).GetValue(model, Nothing), prop.PropertyType)
         End If
 
     End Function
