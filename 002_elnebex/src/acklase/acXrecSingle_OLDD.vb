@@ -42,7 +42,7 @@ Public Class acXrecSingle_OLDD(Of T)
         End Get
         Set(ByVal value As Boolean)
             _isundoing = value
-            ' Raised each time True is assigned, but handler_objModified assigns True only when
+            ' Raised each time True is assigned, but handler_objModifyUndone assigns True only when
             ' the flag is False.
             If value = True Then RaiseEvent isUndoingEvent()
         End Set
@@ -62,12 +62,12 @@ Public Class acXrecSingle_OLDD(Of T)
                 ' Guards against attaching the same handler twice, which would raise the event
                 ' twice per undo.
                 If oidIsConnectedToAcad = False Then
-                    AddHandler dbobj.ModifyUndone, AddressOf handler_objModified
+                    AddHandler dbobj.ModifyUndone, AddressOf handler_objModifyUndone
                     oidIsConnectedToAcad = True
                 End If
             Case False
                 If oidIsConnectedToAcad = True Then
-                    RemoveHandler dbobj.ModifyUndone, AddressOf handler_objModified
+                    RemoveHandler dbobj.ModifyUndone, AddressOf handler_objModifyUndone
                     oidIsConnectedToAcad = False
                 End If
         End Select
@@ -78,7 +78,7 @@ Public Class acXrecSingle_OLDD(Of T)
         register_oid_events(trans, False)
     End Sub
 
-    Private Sub handler_objModified(o As Object, e As EventArgs)
+    Private Sub handler_objModifyUndone(o As Object, e As EventArgs)
         ' Only the first undo after a read raises isUndoingEvent. Later undos are ignored until
         ' ReadStreamFromXrec clears the flag.
         If isUndoing = True Then
