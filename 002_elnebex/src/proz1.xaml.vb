@@ -21,22 +21,22 @@ Public Class proz1
     End Sub
     Private Sub tag_objects(sender As Object, e As RoutedEventArgs) Handles btag.Click
         ' Every selected item must be a LengthAreaObject, or the loop throws InvalidCastException.
-        For Each it2 As LengthAreaObject In Me.lista1.SelectedItems
-            it2.name = textTag.Text
+        For Each item As LengthAreaObject In Me.lista1.SelectedItems
+            item.name = textTag.Text
         Next
     End Sub
     Private Sub bpin_click(sender As Object, e As RoutedEventArgs) Handles bpin.Click
         ' With no selection, pinning applies to every item in the list.
         If lista1.SelectedItems.Count = 0 Then
-            For Each it3 As LengthAreaObject In lista1.Items
+            For Each item As LengthAreaObject In lista1.Items
 
-                it3.pinned = True
+                item.pinned = True
 
             Next
         Else
-            For Each it3 As LengthAreaObject In lista1.SelectedItems
+            For Each item As LengthAreaObject In lista1.SelectedItems
 
-                it3.pinned = True
+                item.pinned = True
 
             Next
         End If
@@ -44,15 +44,15 @@ Public Class proz1
     Private Sub bunpin_click(sender As Object, e As RoutedEventArgs) Handles bupin.Click
         ' With no selection, unpinning applies to every item in the list.
         If lista1.SelectedItems.Count = 0 Then
-            For Each it3 As LengthAreaObject In lista1.Items
+            For Each item As LengthAreaObject In lista1.Items
 
-                it3.pinned = False
+                item.pinned = False
 
             Next
         Else
-            For Each it3 As LengthAreaObject In lista1.SelectedItems
+            For Each item As LengthAreaObject In lista1.SelectedItems
 
-                it3.pinned = False
+                item.pinned = False
 
             Next
         End If
