@@ -72,13 +72,13 @@ Public Class isRedConverter
     Implements System.Windows.Data.IValueConverter
     Public Function Convert(value As Object, targetType As System.Type, parameter As Object, culture As System.Globalization.CultureInfo) As Object Implements System.Windows.Data.IValueConverter.Convert
 
-        Dim param As Boolean = value
+        Dim isRed As Boolean = value
         If (parameter <> Nothing) Then
-            Dim parameter1 As Boolean = System.Convert.ToBoolean(parameter)
-            param = param And parameter1
+            Dim param As Boolean = System.Convert.ToBoolean(parameter)
+            isRed = isRed And param
         End If
 
-        If (param = True) Then
+        If (isRed = True) Then
             Return "DarkRed"
         Else
             Return "Black"
@@ -98,10 +98,10 @@ Public Class isColorToColor1
     Implements System.Windows.Data.IValueConverter
     Public Function Convert(value As Object, targetType As System.Type, parameter As Object, culture As System.Globalization.CultureInfo) As Object Implements System.Windows.Data.IValueConverter.Convert
 
-        Dim param As Boolean = value
+        Dim isColor As Boolean = value
 
         Dim backColor As String = "#FFC5E2FF"
-        If param = True Then
+        If isColor = True Then
             If Not parameter Is Nothing Then
                 If (TypeOf (parameter) Is String) Then
 
@@ -126,13 +126,13 @@ Public Class isBoldConverter
     Implements System.Windows.Data.IValueConverter
     Public Function Convert(value As Object, targetType As System.Type, parameter As Object, culture As System.Globalization.CultureInfo) As Object Implements System.Windows.Data.IValueConverter.Convert
 
-        Dim param As Boolean = value
+        Dim isBold As Boolean = value
         If (parameter <> Nothing) Then
-            Dim parameter1 As Boolean = System.Convert.ToBoolean(parameter)
-            param = param And parameter1
+            Dim param As Boolean = System.Convert.ToBoolean(parameter)
+            isBold = isBold And param
         End If
 
-        If (param = True) Then
+        If (isBold = True) Then
             Return "Bold"
         Else
             Return "Normal"
@@ -149,13 +149,13 @@ End Class
 Public Class isItalicConverter
     Implements System.Windows.Data.IValueConverter
     Public Function Convert(value As Object, targetType As System.Type, parameter As Object, culture As System.Globalization.CultureInfo) As Object Implements System.Windows.Data.IValueConverter.Convert
-        Dim param As Boolean = value
+        Dim isItalic As Boolean = value
         If (parameter <> Nothing) Then
-            Dim parameter1 As Boolean = System.Convert.ToBoolean(parameter)
-            param = param And parameter1
+            Dim param As Boolean = System.Convert.ToBoolean(parameter)
+            isItalic = isItalic And param
         End If
 
-        If (param = True) Then
+        If (isItalic = True) Then
             Return "Italic"
         Else
             Return "Normal"
@@ -245,11 +245,11 @@ Public Class isExtended
     Implements System.Windows.Data.IValueConverter
 
     Public Function Convert(value As Object, targetType As System.Type, parameter As Object, culture As System.Globalization.CultureInfo) As Object Implements System.Windows.Data.IValueConverter.Convert
-        Dim is1 As Boolean = value
+        Dim extended As Boolean = value
         If parameter <> Nothing Then
-            is1 = Not is1
+            extended = Not extended
         End If
-        If is1 Then
+        If extended Then
             Return (System.Windows.Controls.SelectionMode.Extended)
 
         End If
