@@ -24,8 +24,7 @@ Public Class paleta1
         ' bitmap is disposed, so the file is not kept locked; the icon has its own handle.
         Try
         Using myIcon_bmp As System.Drawing.Bitmap = New System.Drawing.Bitmap(filepath + "\icon_32.png")
-        Dim myIcon As System.Drawing.Icon = System.Drawing.Icon.FromHandle(myIcon_bmp.GetHicon)
-        Me.palset1.Icon = myIcon
+        Me.palset1.Icon = System.Drawing.Icon.FromHandle(myIcon_bmp.GetHicon)
         End Using
 
         Catch
