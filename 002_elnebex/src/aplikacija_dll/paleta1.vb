@@ -33,17 +33,17 @@ Public Class paleta1
             ' Loaded from the add-in folder before the tab controls are created.
             System.Reflection.Assembly.LoadFrom(filepath + "\Xceed.Wpf.Toolkit.dll")
 
-            Dim new1 As New proz1
-            Dim new2 As New proz2
-            Dim new3 As New prozblok
+            Dim elnebexTab As New proz1
+            Dim settingsTab As New proz2
+            Dim blockTab As New prozblok
 
-        Me.palset1.AddVisual("Elnebex", new1)
-        Me.palset1.AddVisual("Block", new3)
-            Me.palset1.AddVisual("Settings", new2)
+        Me.palset1.AddVisual("Elnebex", elnebexTab)
+        Me.palset1.AddVisual("Block", blockTab)
+            Me.palset1.AddVisual("Settings", settingsTab)
 
-        con1 = new1
-            con2 = new2
-            con4 = new3
+        con1 = elnebexTab
+            con2 = settingsTab
+            con4 = blockTab
         End If
 
     End Sub
