@@ -147,8 +147,7 @@ Public Class cumulativeLengthAreaObject
     ''' </summary>
     Public ReadOnly Property bus As mydataholder1
         Get
-            Dim busD As mydataholder1 = apprun.mydata1.activeData
-            Return busD
+            Return apprun.mydata1.activeData
         End Get
     End Property
     Private _isselected As Boolean
