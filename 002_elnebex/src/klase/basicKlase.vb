@@ -304,16 +304,16 @@ Namespace klase
             If workingFormula.hasError Then
                 Return "%<\AcExpr (--) \f ""%lu2%ct8%ps[" & prefix & "," & sufix & "]"">%"
             Else
-                Dim task As ObjectModel.ReadOnlyCollection(Of String) = workingFormula.tokenizedFormula
+                Dim tokens As ObjectModel.ReadOnlyCollection(Of String) = workingFormula.tokenizedFormula
                 Dim txtReplaceLength As String = "(%<\AcObjProp Object(%<\_ObjId " & Me.oidString & ">%)." & getComLengthName() & " \f ""%lu2"">%*" & bus.globalScale.ToString(Globalization.CultureInfo.InvariantCulture) & ")"
                 Dim txtReplaceArea As String = "(%<\AcObjProp Object(%<\_ObjId " & Me.oidString & ">%).Area \f ""%lu2"">%*" & bus.globalAreaScale.ToString(Globalization.CultureInfo.InvariantCulture) & ")"
                 Dim txtData As String = ""
 
                 Dim temp As String
 
-                For Each itemO In task
+                For Each token In tokens
 
-                    Select Case itemO
+                    Select Case token
                         Case Is = "L"
                             temp = txtReplaceLength
                         Case Is = "A"
@@ -323,12 +323,12 @@ Namespace klase
                             temp = ""
                         Case Else
 
-                            temp = itemO
+                            temp = token
                             ' Numbers typed in the user's culture are rewritten in invariant form,
                             ' so "1,5" under a comma culture becomes "1.5" in the expression.
                             ' Tokens that do not parse are copied unchanged.
                             Dim parsedDouble As Double = 0
-                            If Double.TryParse(itemO, Globalization.NumberStyles.Any, mydata1.appSettings.cultureNum, parsedDouble) Then
+                            If Double.TryParse(token, Globalization.NumberStyles.Any, mydata1.appSettings.cultureNum, parsedDouble) Then
                                 temp = parsedDouble.ToString("G17", Globalization.CultureInfo.InvariantCulture)
                             End If
 
