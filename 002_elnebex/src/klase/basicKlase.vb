@@ -351,10 +351,10 @@ Namespace klase
 
             Dim defaultName As String = "Length"
 
-            Dim tokenLength As String = ""
+            Dim lengthName As String = ""
 
-            If _replacementLengthNames.TryGetValue(objClass, tokenLength) Then
-                Return tokenLength
+            If _replacementLengthNames.TryGetValue(objClass, lengthName) Then
+                Return lengthName
             Else
                 Return defaultName
             End If
