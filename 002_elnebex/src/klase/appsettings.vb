@@ -14,11 +14,11 @@ Namespace klase
 Public Class delimitersCombo
     Implements IItemsSource
     Public Function GetValues() As ItemCollection Implements IItemsSource.GetValues
-        Dim i As New ItemCollection
-        i.Add(",", ", <coma>")
-        i.Add(";", "; <semicolon>")
+        Dim items As New ItemCollection
+        items.Add(",", ", <coma>")
+        items.Add(";", "; <semicolon>")
         'Return the ItemCollection
-        Return i
+        Return items
     End Function
 End Class
 ''' <summary>
@@ -28,13 +28,13 @@ End Class
 Public Class culturesCombo
     Implements IItemsSource
     Public Function GetValues() As ItemCollection Implements IItemsSource.GetValues
-        Dim nc As New ItemCollection
-        For Each thenc As CultureInfo In CultureInfo.GetCultures(CultureTypes.SpecificCultures)
+        Dim items As New ItemCollection
+        For Each culture As CultureInfo In CultureInfo.GetCultures(CultureTypes.SpecificCultures)
             ' The culture name is used both as the stored value and as the text shown.
-            nc.Add(thenc.Name, thenc.Name)
+            items.Add(culture.Name, culture.Name)
         Next
         'Return the ItemCollection
-        Return nc
+        Return items
     End Function
 End Class
 Public Class settings1
