@@ -40,7 +40,7 @@ End Class
 Public Class settings1
     Implements INotifyPropertyChanged
     Private _exportRoundValues As Boolean = True
-    Private _zoomorcopy As Integer = 1
+    Private _zoomorcopy As Integer = doubleClickItemAction.Copy
     Private _selectmethod As System.Windows.Controls.SelectionMode = System.Windows.Controls.SelectionMode.Extended
     Private _rounding As System.MidpointRounding = MidpointRounding.ToEven
     Private _inserting As rotate2d = rotate2d.Aligned
@@ -84,7 +84,7 @@ Public Class settings1
     Public Property defaultItemDoubleclick As doubleClickItemAction
         Get
             ' The enum is stored as an Integer field, so values convert both ways implicitly. The
-            ' default is the field's initial 1.
+            ' default is the field's initial Copy.
             Return _zoomorcopy
         End Get
         Set(value As doubleClickItemAction)
