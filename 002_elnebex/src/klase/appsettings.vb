@@ -40,10 +40,10 @@ End Class
 Public Class settings1
     Implements INotifyPropertyChanged
     Private _exportRoundValues As Boolean = True
-    Private _zoomorcopy As Integer = doubleClickItemAction.Copy
+    Private _defaultItemDoubleclick As Integer = doubleClickItemAction.Copy
     Private _selectmethod As System.Windows.Controls.SelectionMode = System.Windows.Controls.SelectionMode.Extended
     Private _rounding As System.MidpointRounding = MidpointRounding.ToEven
-    Private _inserting As rotate2d = rotate2d.Aligned
+    Private _textRotationAndPosition As rotate2d = rotate2d.Aligned
     Private _cumulativeSumAsDisplayed As Boolean = False
     Private _loaded As Boolean = False
     Public Sub loaded()
@@ -85,10 +85,10 @@ Public Class settings1
         Get
             ' The enum is stored as an Integer field, so values convert both ways implicitly. The
             ' default is the field's initial Copy.
-            Return _zoomorcopy
+            Return _defaultItemDoubleclick
         End Get
         Set(value As doubleClickItemAction)
-            _zoomorcopy = value
+            _defaultItemDoubleclick = value
             OnPropertyChanged(New PropertyChangedEventArgs("defaultItemDoubleclick"))
             saveSettings()
         End Set
@@ -238,10 +238,10 @@ Public Class settings1
     <System.ComponentModel.Description("Place next to object where the text will be inserted. On line and horizontal or aligned, in center of imaginary bounding box, or near centroid point when applicable.")>
     Public Property textRotationAndPosition As rotate2d
         Get
-            Return _inserting
+            Return _textRotationAndPosition
         End Get
         Set(value As rotate2d)
-            _inserting = value
+            _textRotationAndPosition = value
             OnPropertyChanged(New PropertyChangedEventArgs("textRotationAndPosition"))
             saveSettings()
         End Set
