@@ -39,8 +39,9 @@ Public Module outputScene
         End Using
     End Function
 
-    ''' <summary>Settings are saved beside the add-in as they change: each test leaves the defaults.</summary>
+    ''' <summary>Settings are saved beside the add-in as they change: each test that started it leaves the defaults.</summary>
     Public Sub resetSettings()
+        If sve.ap Is Nothing Then Return
         apprun.mydata1.appSettings = New settings1
         apprun.mydata1.mathformulasettings = New mathformulasettings
     End Sub
